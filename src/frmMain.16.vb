@@ -1,0 +1,371 @@
+Imports System.IO
+Imports System.Data.OleDb
+Partial Public Class frmMain
+    Inherits System.Windows.Forms.Form
+
+
+    ''' <summary>
+    ''' For each source document row, creates the destination document, instrument links and parties
+    ''' once per document number, adds a grantee party for every row, then places each page image
+    ''' and writes its Images record. Both connections must already be open.
+    ''' </summary>
+    Public Sub ConvertDischarge(ByVal conSrc As OleDbConnection, ByVal condest As OleDb.OleDbConnection)
+        Dim cmdCache As New OleDbCommand
+        Dim cmdLAFBin As New OleDbCommand
+        Dim cmdFind As New OleDbCommand
+        Dim cmdWork As New OleDbCommand
+        Dim readAERoot As OleDbDataReader
+        Dim readAEBin As OleDbDataReader
+        Dim instruments As DataTable
+        Dim sqlstring As String
+        Dim sRecordStartDate As String
+        Dim sDocNum As String
+        Dim iPageCount As Integer
+        Dim iDeptID As Integer
+        Dim iAEDocID As Integer
+        Dim iFoundDocID As Integer
+        Dim iDocID As Integer
+        Dim iInstrID As Integer
+        Dim iDeptInstrID As Integer
+        Dim iImageID As Integer
+        Dim sDoBook As String
+        Dim sDoPage As String
+        Dim sPagenum As String
+        Dim iPageNum As Integer
+        Dim sWorldClassName As String = "U.S. MILITARY"
+        Dim axAnnotations As New AXAnnotations
+        Dim sWorldClass As String
+        Dim iSGindex As Integer
+        Dim sTiffName As String
+        Dim bOverwrite As Boolean
+        Dim dRecordDate As Date
+        Dim objID As Integer
+        Dim iAnnPath As Integer
+        Dim iSGPath As Integer
+        Dim sAnnPath As String
+        Dim sSGPath As String
+        Dim sDeptName As String
+        Dim sResourcePath As String
+        Dim sDischargePath As String
+        Dim sRelPath As String
+        Dim fiBin As FileInfo
+        Dim diBinFolder As DirectoryInfo
+        Dim sDestAnnFolder As String
+
+        ' Val yields 0 for blank or non-numeric text. These numbers are only used when the
+        ' matching box is filled in, as checked further down.
+        iSGPath = Val(txtSrcImages.Text & "")
+        iAnnPath = Val(txtAnnPath.Text & "")
+
+        cmdCache.Connection = conSrc
+        cmdLAFBin.Connection = conSrc
+        cmdFind.Connection = conSrc
+        cmdWork.Connection = condest
+
+        sWorldClass = cboInstruments.Text
+        instruments = GetInstruments(condest)
+
+        ' When no valid date is entered, 1/1/1900 is used. This date becomes the RecordDateTime
+        ' and also sets the image folder for every document in this run.
+        If IsDate(txtDate.Text) Then
+            sRecordStartDate = DateValue(txtDate.Text)
+        Else
+            sRecordStartDate = DateValue("1/1/1900")
+        End If
+
+        If cboDepartments.Text <> "" Then
+            iDeptID = GetDeptID(condest, cboDepartments.Text)
+        Else
+            iDeptID = 0
+        End If
+
+        ' Rows are sorted by book and page, so rows that share a document number come one after
+        ' another. That is what lets iSGindex count grantees of the same document upward.
+        sqlstring = "SELECT * FROM xtender." & sDTname & " ORDER BY field4, field5"
+
+        cmdCache.CommandText = sqlstring
+        readAERoot = cmdCache.ExecuteReader
+
+        While readAERoot.Read
+            Dim strLandName As String
+            Dim strTract As String
+            Dim strAuto As String
+            Dim sAEFullLoginName As String
+
+            strLandName = readAERoot("field1") & ""
+            strTract = readAERoot("field2") & ""
+            strAuto = readAERoot("field3") & ""
+            sDoBook = readAERoot("field4") & ""
+            sDoPage = readAERoot("field5") & ""
+            iAEDocID = Val(readAERoot("docid") & "")
+
+            ' The number is built from book and page, e.g. book "12", page "345" gives
+            ' "ML-12-345".
+            sDocNum = "ML-" & sDoBook & "-" & sDoPage
+
+            iPageCount = Val(readAERoot("numobjects") & "")
+
+            sAEFullLoginName = strLandName & ", " & strTract & " " & strAuto
+
+
+            'check document length
+            If sDocNum.Length > 20 Then
+                WriteLogEntry("Truncating DocNumber for doc " & sDocNum)
+                sDocNum = sDocNum.Substring(0, 20)
+            End If
+
+            'try to get DocID of existing document record
+            UpdateStatus("Converting discharge for " & sAEFullLoginName, False)
+            iFoundDocID = GetDocID(condest, sDocNum)
+
+            'if no doc record exists, then create document, image, and instrument page records
+            If iFoundDocID = 0 Then
+                ' we don't have a doc record for this doc
+                iSGindex = 1
+
+                'create doc record
+                sqlstring = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, CreateDateTime) VALUES ('" & _
+                            SqlSafe(sDocNum) & "', " & _
+                            iDeptID & ", " & _
+                             iPageCount & ", '" & _
+                            sRecordStartDate & "', '" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
+
+                cmdWork.CommandText = sqlstring
+                cmdWork.ExecuteNonQuery()
+
+                ' The new DocID is read back by document number because the insert does not return
+                ' it.
+                iDocID = GetDocID(condest, sDocNum)
+
+
+                'get the instrumentid or create a new one
+                iInstrID = GetInstrumentID(instruments, sWorldClass)
+                ' The instrument list is reloaded after the insert, so the new row's ID is found
+                ' here and by later rows without inserting it again.
+                If iInstrID = 0 Then
+                    'create new world class
+                    sqlstring = "INSERT INTO Instruments ([Name], [IsDocumentType], [Active], [CanRelease]) Values ('" & SqlSafe(sWorldClass) & "', " & 1 & ", " & 1 & ", " & 0 & ")"
+
+                    cmdWork.CommandText = sqlstring
+                    cmdWork.ExecuteNonQuery()
+
+                    instruments.Clear()
+                    instruments = GetInstruments(condest)
+
+                    iInstrID = GetInstrumentID(instruments, sWorldClass)
+                End If
+
+                sqlstring = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [Workstation]) " & _
+                "VALUES ('Document Created', " & 1 & ", '" & Now.ToLongTimeString & " " & Now.ToShortDateString & "', " & _
+                "'Document was converted into Document Pro.', " & 2 & ", " & iDocID & ", '" & GetMachineName() & "')"
+
+                cmdWork.CommandText = sqlstring
+                cmdWork.ExecuteNonQuery()
+
+                'create doc index and instrument record
+                sqlstring = "INSERT INTO DocInstruments ([DocID], [InstrumentID], [Book], [Page], [IsPrimary]) VALUES (" & iDocID & ", " & iInstrID & ", '" & SqlSafe(sDoBook) & "', '" & SqlSafe(sDoPage) & "', " & 1 & ")"
+                cmdWork.CommandText = sqlstring
+                cmdWork.ExecuteNonQuery()
+
+                sqlstring = "SELECT DeptInstrumentID FROM DeptInstruments WHERE DeptID = " & iDeptID & _
+                " AND  InstrumentID = " & iInstrID
+
+                cmdWork.CommandText = sqlstring
+                ' When no row exists, ExecuteScalar returns Nothing, which converts to 0. So 0
+                ' means the department has no link to this instrument yet.
+                iDeptInstrID = cmdWork.ExecuteScalar
+                If iDeptInstrID = 0 Then
+                    sqlstring = "INSERT INTO DeptInstruments (DeptID, InstrumentID) VALUES (" & _
+                    iDeptID & ", " & _
+                    iInstrID & ")"
+
+                    cmdWork.CommandText = sqlstring
+                    cmdWork.ExecuteNonQuery()
+                End If
+
+                'create grantor partyname
+                sqlstring = "INSERT INTO Parties (Docid, PartyName, PartyType, SortOrder) VALUES ( " & _
+                            iDocID & ", '" & _
+                            SqlSafe(sWorldClassName) & "', " & _
+                            1 & ", " & _
+                            1 & ")"
+
+                cmdWork.CommandText = sqlstring
+                cmdWork.ExecuteNonQuery()
+            Else
+                WriteLogEntry("Document record exists for doc " & sDocNum)
+            End If
+
+
+            'create grantee partyname record
+            sqlstring = "INSERT INTO Parties (Docid, PartyName, PartyType, SortOrder) VALUES ( " & _
+                        iDocID & ", '" & _
+                        SqlSafe(sAEFullLoginName) & "', " & _
+                        2 & ", " & _
+                        iSGindex & ")"
+
+            cmdWork.CommandText = sqlstring
+            cmdWork.ExecuteNonQuery()
+            iSGindex = iSGindex + 1
+
+            'get bin root objects for secondary grantee page images
+            sqlstring = "SELECT * FROM xtender." & sDLname & " WHERE docid = " & iAEDocID & _
+                        " ORDER BY objectid"
+
+            cmdLAFBin.CommandText = sqlstring
+            readAEBin = cmdLAFBin.ExecuteReader
+
+            sqlstring = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
+            cmdWork.CommandText = sqlstring
+            sResourcePath = cmdWork.ExecuteScalar() & "\Images\"
+
+            sDeptName = GetDeptName(condest, iDocID)
+
+            ' An empty box falls back to a fixed path id. The trailing "\0" is part of the folder
+            ' path that the bin folders are looked up under.
+            If txtSrcImages.Text = "" Then
+                sqlstring = "SELECT path FROM xtender.ae_paths WHERE pathid = 4"
+            Else
+                sqlstring = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iSGPath
+            End If
+
+            cmdFind.CommandText = sqlstring
+            sSGPath = cmdFind.ExecuteScalar & "\0"
+
+            If txtAnnPath.Text = "" Then
+                sqlstring = "SELECT path FROM xtender.ae_paths WHERE pathid = 5"
+            Else
+                sqlstring = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iAnnPath
+            End If
+
+            cmdFind.CommandText = sqlstring
+            sAnnPath = cmdFind.ExecuteScalar & "\0"
+
+
+            dRecordDate = DateValue(sRecordStartDate) & ""
+
+            ' All images go under the department name and then the record date, e.g. 3/5/1944
+            ' gives "1944\Mar\05". The month name follows the current culture.
+            sDestAnnFolder = sDeptName & "\" & Format(dRecordDate, "yyyy\\MMM\\dd")
+
+            While readAEBin.Read
+                iPageNum = Val(readAEBin("pagenum") & "")
+                sPagenum = iPageNum.ToString.PadLeft(4, "0")
+                objID = Val(readAEBin("objectid") & "")
+                bOverwrite = False
+
+                ' Objects are grouped 1024 per subfolder, e.g. object 5000 is looked for in
+                ' subfolder 4.
+                sRelPath = sSGPath & "\" & Int(objID / 1024)
+
+                ' This default name is also what the Images record gets when no matching bin file
+                ' is found.
+                sTiffName = sDocNum & "-" & iPageNum.ToString.PadLeft(4, "0") & ".tif"
+
+                If Directory.Exists(sRelPath) Then
+                    diBinFolder = New DirectoryInfo(sRelPath)
+                    For Each fiBin In diBinFolder.GetFiles("*.bin", SearchOption.TopDirectoryOnly)
+                        sTiffName = fiBin.Name
+                        ' Val reads the leading digits of the file name, so "5000.bin" matches
+                        ' object 5000.
+                        If Val(sTiffName) = (readAEBin("objectid")) Then
+
+                            sTiffName = sTiffName.Substring(0, sTiffName.LastIndexOf("."))
+
+                            'rename the bin files to our doc-pagenum.tif 
+                            sTiffName = sDocNum & "-" & iPageNum.ToString.PadLeft(4, "0") & ".tif"
+
+                            sDischargePath = sResourcePath & sDestAnnFolder
+
+                            If Not Directory.Exists(sDischargePath) Then
+                                Directory.CreateDirectory(sDischargePath)
+                            End If
+
+                            If File.Exists(fiBin.FullName) Then
+
+                                ' radCopy overwrites an existing target. radCopySkip leaves an
+                                ' existing target in place, because Copy without overwrite throws.
+                                ' Otherwise the file is moved and the source bin is gone
+                                ' afterwards. In every mode a failure is only logged and the page
+                                ' goes on.
+                                If radCopy.Checked Then
+                                    If File.Exists(sDischargePath & "\" & sTiffName) Then
+                                        Try
+                                            File.Copy(fiBin.FullName, sDischargePath & "\" & sTiffName, True)
+                                        Catch aex As Exception
+                                            WriteLogEntry("Overwriting file " & sTiffName)
+                                            bOverwrite = True
+                                        End Try
+                                    Else
+                                        File.Copy(fiBin.FullName, sDischargePath & "\" & sTiffName, True)
+                                    End If
+                                ElseIf radCopySkip.Checked Then
+                                    Try
+                                        File.Copy(fiBin.FullName, sDischargePath & "\" & sTiffName)
+                                    Catch aex As Exception
+                                        WriteLogEntry(sTiffName & " image file already exists")
+                                        bOverwrite = True
+                                    End Try
+                                Else
+                                    Try
+                                        File.Move(fiBin.FullName, sDischargePath & "\" & sTiffName)
+                                    Catch axe As Exception
+                                        WriteLogEntry(sTiffName & " image file already exists")
+                                        bOverwrite = True
+                                    End Try
+                                End If
+
+                                ' This runs whether or not the copy or move above succeeded. An
+                                ' annotation failure is logged and does not stop the page.
+                                If chkConvertAnnotations.Checked Then
+                                    Try
+                                        axAnnotations.AddAnnotations(objID, sDischargePath & "\" & sTiffName, True)
+                                    Catch aex As Exception
+                                        WriteLogEntry(sDocNum & "> Error converting annotations: " & fiBin.FullName)
+                                    End Try
+                                End If
+
+
+                                ' Only the first matching bin file is used for a page.
+                                Exit For
+                            Else
+                                WriteLogEntry(sDocNum & "> File not found: " & fiBin.FullName)
+                                Exit For
+                            End If
+                        End If
+
+                        'rename the bin files to our doc-pagenum.tif 
+                        sTiffName = sDocNum & "-" & iPageNum.ToString.PadLeft(4, "0") & ".tif"
+                    Next
+                Else
+                    WriteLogEntry("File not found for doc " & sDocNum)
+                End If
+
+
+                ' The existing-record check keeps reruns from adding a second Images row for the
+                ' same page name.
+                iImageID = GetImageID(condest, iDocID, sTiffName)
+                If iImageID = 0 Then
+                    'create image record
+                    sqlstring = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) VALUES (" & iDocID & ", '" &
+                      SqlSafe(sDestAnnFolder) & "', '" & SqlSafe(sTiffName) & "', " & iPageNum & ")"
+
+                    cmdWork.CommandText = sqlstring
+                    cmdWork.ExecuteNonQuery()
+                Else
+                    WriteLogEntry("Image table record exists for doc " & sDocNum & " page " & iPageNum)
+                End If
+
+            End While
+            ' The page reader is closed for each document before the next row opens a new one on
+            ' the same command.
+            readAEBin.Close()
+        End While
+        readAERoot.Close()
+
+        cmdCache.Dispose()
+        cmdFind.Dispose()
+        cmdLAFBin.Dispose()
+        cmdWork.Dispose()
+    End Sub
+End Class
