@@ -310,7 +310,7 @@ Partial Public Class frmMain
         End If
         If cboApplication.Text = "TRACT" Then
             WriteLogEntry("Converting images and data for Tracts...")
-            ConvertTract(ConSQL, ConIMG)
+            ConvertGrantorGranteeIndex(ConSQL, ConIMG)
         End If
         If cboApplication.Text = "REAL" Then
             WriteLogEntry("Converting images and data for Real Estate...")
@@ -350,7 +350,7 @@ Partial Public Class frmMain
         ' ConvertImages runs for any selected application, after that application's own converter.
         If cboApplication.Text <> "" Then
             WriteLogEntry("Converting FIDLAR images and data...")
-            ConvertImages(ConSQL, ConIMG)
+            ConvertFidlar(ConSQL, ConIMG)
         End If
 
         'check the checkbox for converting generic images IE no data records
@@ -358,7 +358,7 @@ Partial Public Class frmMain
             WriteLogEntry("Converting Images...")
             ' Images without data records are converted using the destination connection as both
             ' source and target.
-            ConvertImages(ConIMG, ConIMG)
+            ConvertFidlar(ConIMG, ConIMG)
         End If
 
         ' When mWarning is set, the end entry, flush and close of the log are skipped, and no

@@ -137,6 +137,7 @@ Partial Public Class frmMain
     Private mWarning As Boolean
     Private sDTname As String
     Private sDLname As String
+    Private dLastStatusUpdate As Date
 
 #End Region
 
