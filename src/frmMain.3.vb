@@ -284,6 +284,7 @@ Partial Public Class frmMain
 
         Me.Cursor = Cursors.WaitCursor
         SetFormState(False)
+        mWarning = False
 
         ' The log is opened in Append mode, so every run adds to the same log.txt in the chosen
         ' folder.
@@ -347,8 +348,8 @@ Partial Public Class frmMain
             ConvertLOW(ConSQL, ConIMG)
         End If
 
-        ' ConvertImages runs for any selected application, after that application's own converter.
-        If cboApplication.Text <> "" Then
+        ' ConvertFidlar is the conversion of the FIDLAR application.
+        If cboApplication.Text = "FIDLAR" Then
             WriteLogEntry("Converting FIDLAR images and data...")
             ConvertFidlar(ConSQL, ConIMG)
         End If
@@ -361,15 +362,14 @@ Partial Public Class frmMain
             ConvertFidlar(ConIMG, ConIMG)
         End If
 
-        ' When mWarning is set, the end entry, flush and close of the log are skipped, and no
-        ' completion message is shown.
+        ' When mWarning is set, the end entry is skipped and no completion message is shown.
         If mWarning = False Then
             WriteLogEntry("End conversion [" & Now.ToShortDateString & " " & Now.ToLongTimeString & "]" & Environment.NewLine & Environment.NewLine)
             mLogWriter.Flush()
-            mLogWriter.Close()
             UpdateStatus("Conversion complete!", True)
             MessageBox.Show("Done!")
         End If
+        mLogWriter.Close()
 
         ' The cursor and form controls are restored only after every selected conversion has
         ' finished.

@@ -528,7 +528,6 @@ Partial Class frmMain
         Me.txtDocNumber.Name = "txtDocNumber"
         Me.txtDocNumber.Size = New System.Drawing.Size(26, 20)
         Me.txtDocNumber.TabIndex = 7
-        Me.txtDocNumber.Visible = False
         '
         'Label15
         '
@@ -538,7 +537,6 @@ Partial Class frmMain
         Me.Label15.Size = New System.Drawing.Size(70, 13)
         Me.Label15.TabIndex = 6
         Me.Label15.Text = "Doc Number:"
-        Me.Label15.Visible = False
         '
         'btnCancel
         '

@@ -31,28 +31,29 @@ Friend Class StandIn
         Exec("docpro", "INSERT INTO Instruments (Name) VALUES ('Deed')")
     End Sub
 
+    Private Function Command(ByVal db As String, ByVal sql As String, ByVal values() As Object) As SqliteCommand
+        Dim con As New SqliteConnection("Data Source=" & Path.Combine(Server, db & ".db"))
+        con.Open()
+        Dim cmd As New SqliteCommand(sql, con)
+        For Each v In values
+            cmd.Parameters.Add(New SqliteParameter With {.Value = v})
+        Next
+        Return cmd
+    End Function
+
     Public Sub Exec(ByVal db As String, ByVal sql As String, ParamArray values() As Object)
-        Using con As New SqliteConnection("Data Source=" & Path.Combine(Server, db & ".db"))
-            con.Open()
-            Using cmd As New SqliteCommand(sql, con)
-                For Each v In values
-                    cmd.Parameters.Add(New SqliteParameter With {.Value = v})
-                Next
-                cmd.ExecuteNonQuery()
-            End Using
+        Using cmd = Command(db, sql, values), con = cmd.Connection
+            cmd.ExecuteNonQuery()
         End Using
     End Sub
 
     ''' <summary>The rows of a query, each as its values joined by "|".</summary>
-    Public Function Rows(ByVal db As String, ByVal sql As String) As List(Of String)
+    Public Function Rows(ByVal db As String, ByVal sql As String, ParamArray values() As Object) As List(Of String)
         Dim res As New List(Of String)
-        Using con As New SqliteConnection("Data Source=" & Path.Combine(Server, db & ".db"))
-            con.Open()
-            Using cmd As New SqliteCommand(sql, con), rdr = cmd.ExecuteReader()
-                While rdr.Read()
-                    res.Add(String.Join("|", Enumerable.Range(0, rdr.FieldCount).Select(Function(i) rdr.GetValue(i).ToString())))
-                End While
-            End Using
+        Using cmd = Command(db, sql, values), con = cmd.Connection, rdr = cmd.ExecuteReader()
+            While rdr.Read()
+                res.Add(String.Join("|", Enumerable.Range(0, rdr.FieldCount).Select(Function(i) rdr.GetValue(i).ToString())))
+            End While
         End Using
         Return res
     End Function
@@ -134,6 +135,7 @@ Friend Class Window
 
     ''' <summary>Types text into a box and moves on to the next box, as a user does.</summary>
     Public Sub Type(ByVal box As TextBox, ByVal text As String)
+        Assert.True(box.Visible)
         Form.ActiveControl = box
         box.Text = text
         Form.ActiveControl = Form.cboInstruments

@@ -59,24 +59,4 @@ Public Class ListTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub StartListsFromTheSavedSettings()
-        Using srv As New StandIn
-            srv.AddApp(1, "PLATS", "PLATS", 1)
-            With ZaltaLix.My.Settings
-                .SrcServer = srv.Server : .SourceData = "archive" : .DBSchema = "xtender"
-                .DestServer = srv.Server : .DestDatabase = "docpro"
-            End With
-            Try
-                Using w As New Window
-                    Assert.Equal({"", "PLATS"}, w.Form.cboApplication.Items.Cast(Of String)())
-                    Assert.Equal({"", "Recorder"}, w.Form.cboDepartments.Items.Cast(Of String)())
-                    Assert.Equal({"", "Deed"}, w.Form.cboInstruments.Items.Cast(Of String)())
-                End Using
-            Finally
-                Window.ClearSettings()
-            End Try
-        End Using
-    End Sub
-
 End Class

@@ -25,8 +25,9 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub SaveServerSettingsKeepsTheSevenBoxesForTheNextStart()
+    Public Sub SaveServerSettingsKeepsTheSevenBoxesForTheNextStartWhichListsFromThem()
         Using srv As New StandIn
+            srv.AddApp(1, "PLATS", "PLATS", 1)
             Try
                 Using w As New Window
                     w.Form.txtSrcSql.Text = srv.Server
@@ -44,6 +45,9 @@ Public Class StartTests
                     Assert.Equal({srv.Server, "archive", "xtender", srv.Server, "docpro", srv.Logs, "data"},
                                  {w.Form.txtSrcSql.Text, w.Form.txtSrcDatabase.Text, w.Form.txtSchema.Text, w.Form.txtDestSql.Text,
                                   w.Form.txtDestDatabase.Text, w.Form.txtLog.Text, w.Form.txtSrcDataFolder.Text})
+                    Assert.Equal({"", "PLATS"}, w.Form.cboApplication.Items.Cast(Of String)())
+                    Assert.Equal({"", "Recorder"}, w.Form.cboDepartments.Items.Cast(Of String)())
+                    Assert.Equal({"", "Deed"}, w.Form.cboInstruments.Items.Cast(Of String)())
                 End Using
             Finally
                 Window.ClearSettings()
