@@ -13,7 +13,7 @@ Namespace Global.System.Data.OleDb
     Public Class OleDbConnection
 
         Public Property ConnectionString As String
-        Friend Database As SqliteConnection
+        Friend Sqlite As SqliteConnection
 
         Public Sub Open()
             Dim oBuilder As New DbConnectionStringBuilder()
@@ -25,8 +25,8 @@ Namespace Global.System.Data.OleDb
             Dim sFile As String = IO.Path.Combine(oServer & "", oCatalog & ".db")
             If Not IO.File.Exists(sFile) Then Throw New IO.FileNotFoundException("Database not found", sFile)
 
-            Database = New SqliteConnection("Data Source=" & sFile)
-            Database.Open()
+            Sqlite = New SqliteConnection("Data Source=" & sFile)
+            Sqlite.Open()
             Dim oCmd As New OleDbCommand
             oCmd.Connection = Me
             oCmd.Parameters.AddWithValue("@file", sFile)
@@ -37,7 +37,7 @@ Namespace Global.System.Data.OleDb
         End Sub
 
         Public Sub Close()
-            If Database IsNot Nothing Then Database.Close()
+            If Sqlite IsNot Nothing Then Sqlite.Close()
         End Sub
 
         Public Sub Dispose()
@@ -62,7 +62,7 @@ Namespace Global.System.Data.OleDb
         Public ReadOnly Property Parameters As New OleDbParameterCollection
 
         Private Function ToSqlite() As SqliteCommand
-            Dim oCmd As New SqliteCommand(CommandText, Connection.Database)
+            Dim oCmd As New SqliteCommand(CommandText, Connection.Sqlite)
             For Each oValue As Object In Parameters
                 oCmd.Parameters.Add(New SqliteParameter With {.Value = oValue})
             Next

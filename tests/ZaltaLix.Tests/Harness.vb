@@ -76,7 +76,7 @@ Friend Class StandIn
             For pagenum = 1 To objects.Length
                 Dim objectid As Integer = objects(pagenum - 1)
                 Exec("archive", "INSERT INTO ae_dl" & appid & " VALUES (?, ?, ?)", docid, pagenum, objectid)
-                Dim sBin = Path.Combine(Store, folder, "0", (objectid \ 1024).ToString(), objectid & ".bin")
+                Dim sBin = Bin(folder, objectid)
                 Directory.CreateDirectory(Path.GetDirectoryName(sBin))
                 File.WriteAllText(sBin, "object " & objectid)
             Next
