@@ -141,11 +141,16 @@ Friend Class Window
         Form.ActiveControl = Form.cboInstruments
     End Sub
 
-    ''' <summary>Fills both server boxes with the stand-in server and chooses an application.</summary>
-    Public Sub Open(ByVal srv As StandIn, ByVal appName As String, Optional ByVal schema As String = "xtender")
+    ''' <summary>Fills the source boxes with the stand-in server's archive, which lists its applications.</summary>
+    Public Sub OpenSource(ByVal srv As StandIn, Optional ByVal schema As String = "xtender")
         Type(Form.txtSrcSql, srv.Server)
         Type(Form.txtSrcDatabase, "archive")
         Type(Form.txtSchema, schema)
+    End Sub
+
+    ''' <summary>Fills both server boxes with the stand-in server and chooses an application.</summary>
+    Public Sub Open(ByVal srv As StandIn, ByVal appName As String, Optional ByVal schema As String = "xtender")
+        OpenSource(srv, schema)
         Form.cboApplication.SelectedItem = appName
         Type(Form.txtDestSql, srv.Server)
         Type(Form.txtDestDatabase, "docpro")

@@ -38,9 +38,7 @@ Public Class ListTests
         Using srv As New StandIn, w As New Window
             srv.AddApp(1, "PLATS", "PLATS", 1)
             srv.AddApp(7, "MISC", "MISC", 1)
-            w.Type(w.Form.txtSrcSql, srv.Server)
-            w.Type(w.Form.txtSrcDatabase, "archive")
-            w.Type(w.Form.txtSchema, "xtender")
+            w.OpenSource(srv)
             w.Form.cboApplication.SelectedItem = "MISC"
             Assert.Equal("ae_dl7", w.Form.txtAXImage.Text)
             Assert.Equal("ae_dt7", w.Form.txtAXData.Text)
