@@ -94,7 +94,7 @@ Partial Public Class frmMain
         Do While dtr.Read = True
             'get the doc id
             iTestID = Val(dtr("docid") & "")
-            sFileNumber = Trim(dtr("field1")) & "" 'This field holds the DocNumber
+            sFileNumber = Trim(dtr("field1") & "") 'This field holds the DocNumber
             '------------------------------------------------------------------------
             'set other values.  DocNumber can also serve for the DocDisplayName
             '------------------------------------------------------------------------
@@ -303,7 +303,12 @@ Partial Public Class frmMain
                                             bOverwrite = True
                                         End Try
                                     Else
-                                        IO.File.Copy(fileFound.FullName, sTargetPath & "\" & sFileName, True)
+                                        Try
+                                            IO.File.Copy(fileFound.FullName, sTargetPath & "\" & sFileName, True)
+                                        Catch ex As Exception
+                                            Call WriteLogEntry(sFileName & " image file could not be copied")
+                                            bOverwrite = True
+                                        End Try
                                     End If
                                 Else
                                     If radCopySkip.Checked = True Then
@@ -329,9 +334,8 @@ Partial Public Class frmMain
                                 '-------------------------------------------------------------------------------
                                 '   Annotation conversion
                                 '-------------------------------------------------------------------------------
-                                If chkConvertAnnotations.Checked = True Then
-                                    ' Annotations are applied to the target file even when the
-                                    ' copy or move above failed.
+                                If chkConvertAnnotations.Checked = True AndAlso Not bOverwrite Then
+                                    ' Annotations are skipped when the copy or move above failed.
                                     Try
                                         annConverter.AddAnnotations(iObjID, sTargetPath & "\" & sFileName, True) 'convert annotations
                                     Catch ex As Exception

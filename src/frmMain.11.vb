@@ -99,7 +99,7 @@ Partial Public Class frmMain
 
             ' Concatenating with "" turns a DBNull into an empty string, which Val reads as 0.
             iSrcDocID = Val(drDocuments("docid") & "")
-            strFileNumber = Trim(drDocuments("field1")) & String.Empty
+            strFileNumber = Trim(drDocuments("field1") & String.Empty)
 
             strCreateDate = drDocuments("field2") & String.Empty
             If Not String.IsNullOrEmpty(strCreateDate) Then
@@ -297,7 +297,12 @@ Partial Public Class frmMain
                                             blnFileExists = True
                                         End Try
                                     Else
-                                        System.IO.File.Copy(File.FullName, sDestImageFolder & "\" & strImagePrefix, True)
+                                        Try
+                                            System.IO.File.Copy(File.FullName, sDestImageFolder & "\" & strImagePrefix, True)
+                                        Catch ex As Exception
+                                            WriteLogEntry(strImagePrefix & " image file could not be copied")
+                                            blnFileExists = True
+                                        End Try
                                     End If
 
                                 ElseIf radCopySkip.Checked Then
@@ -318,9 +323,9 @@ Partial Public Class frmMain
                                     End Try
                                 End If
 
-                                ' This runs after any of the three modes, including when the copy
-                                ' or move failed, and it works on the destination path.
-                                If chkConvertAnnotations.Checked Then  ' Convert the Annotations
+                                ' This runs after any of the three modes, unless the copy or move
+                                ' failed, and it works on the destination path.
+                                If chkConvertAnnotations.Checked AndAlso Not blnFileExists Then  ' Convert the Annotations
                                     Try
                                         objAnnotations.AddAnnotations(iObjectID, sDestImageFolder & "\" & strImagePrefix, True)
                                     Catch ex As Exception

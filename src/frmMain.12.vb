@@ -63,7 +63,7 @@ Partial Public Class frmMain
         Do While rs.Read   'Move through all docs in doc table to insert into documents table in new db
 
             objID = Val(rs.Item("docid") & "")
-            sDocNum = Trim(CStr(rs.Item("field1"))) & ""
+            sDocNum = Trim(CStr(rs.Item("field1") & ""))
             Dim sIndexDate As String = CStr(rs.Item("field2") & "")
             Dim sRelativeImagePath, sPath, srcPath As String
 
@@ -237,7 +237,12 @@ Partial Public Class frmMain
                                             bStopAnnotation = True
                                         End Try
                                     Else
-                                        File.Copy(fi.FullName, dstPath & "\" & sImageName, True)
+                                        Try
+                                            File.Copy(fi.FullName, dstPath & "\" & sImageName, True)
+                                        Catch ex As Exception
+                                            WriteLogEntry(sImageName & " image file could not be copied")
+                                            bStopAnnotation = True
+                                        End Try
                                     End If
                                 ElseIf radCopySkip.Checked Then
                                     Try
@@ -259,7 +264,7 @@ Partial Public Class frmMain
                                     End Try
                                 End If
 
-                                If chkConvertAnnotations.Checked Then
+                                If chkConvertAnnotations.Checked AndAlso Not bStopAnnotation Then
                                     Try
                                         ' Annotations are applied to the copied target file, keyed
                                         ' by the source objectid.

@@ -86,7 +86,7 @@ Partial Public Class frmMain
         kreader = kcmd.ExecuteReader
         Do While kreader.Read
             lObjectId = Val(kreader("docid") & "")
-            sOldFileName = Trim(kreader("field1")) & String.Empty
+            sOldFileName = Trim(kreader("field1") & String.Empty)
             sBookVal = kreader("field2") & String.Empty
             If Not String.IsNullOrEmpty(sBookVal) Then
                 If IsDate(sBookVal) AndAlso Year(DateValue(sBookVal)) > 1800 Then
@@ -162,13 +162,12 @@ Partial Public Class frmMain
                     kcmd4.ExecuteNonQuery()
                 End If
 
+                'assign instrument to doc
+                sSQL = "INSERT INTO DocInstruments ([DocID], [InstrumentID], [Book], [Page], [IsPrimary]) " & _
+                    "VALUES (" & iDocId & ", " & iInstId & ", '" & SqlSafe(sBookNum) & "', '" & SqlSafe(sPageNum) & "', " & 1 & ")"
+                kcmd4.CommandText = sSQL
+                kcmd4.ExecuteNonQuery()
             End If
-
-            'assign instrument to doc
-            sSQL = "INSERT INTO DocInstruments ([DocID], [InstrumentID], [Book], [Page], [IsPrimary]) " & _
-                "VALUES (" & iDocId & ", " & iInstId & ", '" & SqlSafe(sBookNum) & "', '" & SqlSafe(sPageNum) & "', " & 1 & ")"
-            kcmd4.CommandText = sSQL
-            kcmd4.ExecuteNonQuery()
 
             'get the list of images for this doc
             sSQL = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " & lObjectId & " ORDER BY ObjectID"
@@ -227,7 +226,12 @@ Partial Public Class frmMain
                                             bFlage = True
                                         End Try
                                     Else
-                                        File.Copy(srcFile.FullName, sPath & "\" & sImageName, True)
+                                        Try
+                                            File.Copy(srcFile.FullName, sPath & "\" & sImageName, True)
+                                        Catch ex As Exception
+                                            WriteLogEntry(sImageName & " image file could not be copied")
+                                            bFlage = True
+                                        End Try
                                     End If
                                 ElseIf Me.radCopySkip.Checked Then
                                     Try
@@ -245,7 +249,7 @@ Partial Public Class frmMain
                                     End Try
                                 End If
 
-                                If chkConvertAnnotations.Checked Then
+                                If chkConvertAnnotations.Checked AndAlso Not bFlage Then
                                     Try
                                         objXtndr.AddAnnotations(lObjectId, sPath & "\" & sImageName, True)
                                     Catch ex As Exception

@@ -111,7 +111,7 @@ Partial Public Class frmMain
 
             lDocID_Source = Val(rdr("docid") & "")
 
-            sDocNumberSource = Trim(rdr("field1")) & ""
+            sDocNumberSource = Trim(rdr("field1") & "")
             sRecordDate = rdr("field3") & String.Empty
             If Not String.IsNullOrEmpty(sRecordDate) Then
                 ' Dates that do not parse, or fall in or before 1800, are logged and replaced with
@@ -131,7 +131,7 @@ Partial Public Class frmMain
 
             'Set document values
             'AXIS to SQL 
-            sPartyName = Trim(rdr("field2")) & String.Empty
+            sPartyName = Trim(rdr("field2") & String.Empty)
             If cboDepartments.Text <> "" Then
                 lDeptID = GetDeptID(condest, cboDepartments.Text)
             Else
@@ -287,7 +287,12 @@ Partial Public Class frmMain
                                             bCopyNew = True
                                         End Try
                                     Else
-                                        File.Copy(fiImage.FullName, sImagePathS & "\" & sFileName, True)
+                                        Try
+                                            File.Copy(fiImage.FullName, sImagePathS & "\" & sFileName, True)
+                                        Catch ex As Exception
+                                            WriteLogEntry(sFileName & " image file could not be copied")
+                                            bCopyNew = True
+                                        End Try
                                     End If
                                 ElseIf radCopySkip.Checked() Then
                                     Try
@@ -306,7 +311,7 @@ Partial Public Class frmMain
                                 End If
 
                                 'Annotations
-                                If chkConvertAnnotations.Checked Then
+                                If chkConvertAnnotations.Checked AndAlso Not bCopyNew Then
 
                                     Try
                                         ' Annotations are written against the destination file. A

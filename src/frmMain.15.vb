@@ -106,8 +106,8 @@ Partial Public Class frmMain
             sTmp = sDocNumber & ""
             ' The DocNumber template takes trimmed source fields. For example, template
             ' "[field1]-[field2]" with field1 "12 " and field2 "345" gives "12-345".
-            sTmp = sTmp.Replace("[field1]", Trim(myDataReader.Item("field1")))
-            sTmp = sTmp.Replace("[field2]", Trim(myDataReader.Item("field2")))
+            sTmp = sTmp.Replace("[field1]", Trim(myDataReader.Item("field1") & ""))
+            sTmp = sTmp.Replace("[field2]", Trim(myDataReader.Item("field2") & ""))
 
 
             sIntrument = ""
@@ -284,7 +284,12 @@ Partial Public Class frmMain
                                         End Try
                                     Else
                                         'file is not there so no filenotfound
-                                        IO.File.Copy(oFile.FullName, sTmpHold & "\" & sImageName, True)
+                                        Try
+                                            IO.File.Copy(oFile.FullName, sTmpHold & "\" & sImageName, True)
+                                        Catch ex As Exception
+                                            WriteLogEntry(sImageName & " image file could not be copied")
+                                            fileNotFound = True
+                                        End Try
                                     End If
 
                                 ElseIf radCopySkip.Checked Then
@@ -304,9 +309,9 @@ Partial Public Class frmMain
                                 End If
 
 
-                                ' Runs even if the copy or move above failed, so it works on
-                                ' whatever file is already at the target.
-                                If chkConvertAnnotations.Checked Then
+                                ' Skipped when the copy or move above failed, so a file already
+                                ' at the target is not annotated again.
+                                If chkConvertAnnotations.Checked AndAlso Not fileNotFound Then
                                     Try
                                         ax.AddAnnotations(iObjID, sTmpHold & "\" & sImageName, True)
                                     Catch ex As Exception

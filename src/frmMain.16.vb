@@ -117,6 +117,7 @@ Partial Public Class frmMain
             'try to get DocID of existing document record
             UpdateStatus("Converting discharge for " & sAEFullLoginName, False)
             iFoundDocID = GetDocID(condest, sDocNum)
+            iDocID = iFoundDocID
 
             'if no doc record exists, then create document, image, and instrument page records
             If iFoundDocID = 0 Then
@@ -297,7 +298,12 @@ Partial Public Class frmMain
                                             bOverwrite = True
                                         End Try
                                     Else
-                                        File.Copy(fiBin.FullName, sDischargePath & "\" & sTiffName, True)
+                                        Try
+                                            File.Copy(fiBin.FullName, sDischargePath & "\" & sTiffName, True)
+                                        Catch aex As Exception
+                                            WriteLogEntry(sTiffName & " image file could not be copied")
+                                            bOverwrite = True
+                                        End Try
                                     End If
                                 ElseIf radCopySkip.Checked Then
                                     Try
@@ -315,9 +321,9 @@ Partial Public Class frmMain
                                     End Try
                                 End If
 
-                                ' This runs whether or not the copy or move above succeeded. An
+                                ' This runs only when the copy or move above succeeded. An
                                 ' annotation failure is logged and does not stop the page.
-                                If chkConvertAnnotations.Checked Then
+                                If chkConvertAnnotations.Checked AndAlso Not bOverwrite Then
                                     Try
                                         axAnnotations.AddAnnotations(objID, sDischargePath & "\" & sTiffName, True)
                                     Catch aex As Exception

@@ -142,6 +142,7 @@ Partial Public Class frmMain
 
         Loop
 
+        rdr.Close()
         cmdSrc.Dispose()
         cmdDest.Dispose()
 

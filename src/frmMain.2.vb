@@ -129,6 +129,7 @@ Partial Public Class frmMain
             oRS = oCmd.ExecuteReader
         Catch ex As Exception
             MessageBox.Show("Unable to load application list. Make sure the schema name is correct.")
+            oCon.Close()
             Exit Sub
         End Try
 
@@ -141,6 +142,7 @@ Partial Public Class frmMain
         End While
 
         oRS.Close()
+        oCon.Close()
 
     End Sub
 
@@ -171,6 +173,7 @@ Partial Public Class frmMain
         End While
 
         oRS.Close()
+        oCon.Close()
 
     End Sub
 
@@ -200,6 +203,7 @@ Partial Public Class frmMain
         End While
 
         oRS.Close()
+        oCon.Close()
 
     End Sub
 
@@ -235,6 +239,8 @@ Partial Public Class frmMain
             sDT = oRS.Item("dtname") & ""
             sDTname = sDT & ""
         End If
+        oRS.Close()
+        oCon.Close()
 
         Return sDT
 
@@ -269,6 +275,8 @@ Partial Public Class frmMain
             sDL = oRS.Item("dlname") & ""
             sDLname = sDL & ""
         End If
+        oRS.Close()
+        oCon.Close()
 
         Return sDL
 

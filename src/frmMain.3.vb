@@ -286,98 +286,102 @@ Partial Public Class frmMain
         SetFormState(False)
         mWarning = False
 
-        ' The log is opened in Append mode, so every run adds to the same log.txt in the chosen
-        ' folder.
-        mLogFile = New FileStream(srcLog & "log.txt", FileMode.Append)
-        mLogWriter = New StreamWriter(mLogFile)
+        Try
+            ' The log is opened in Append mode, so every run adds to the same log.txt in the chosen
+            ' folder.
+            mLogFile = New FileStream(srcLog & "log.txt", FileMode.Append)
+            mLogWriter = New StreamWriter(mLogFile)
 
-        WriteLogEntry("Begin conversion [" & Now.ToShortDateString & " " & Now.ToLongTimeString & "]")
+            WriteLogEntry("Begin conversion [" & Now.ToShortDateString & " " & Now.ToLongTimeString & "]")
 
-        'Open the connections
-        ConSQL.ConnectionString = GetSrcConStr()
-        ConSQL.Open()
+            'Open the connections
+            ConSQL.ConnectionString = GetSrcConStr()
+            ConSQL.Open()
 
-        ConIMG.ConnectionString = GetConStr()
-        ConIMG.Open()
+            ConIMG.ConnectionString = GetConStr()
+            ConIMG.Open()
 
-        'check the application dropdown to see what we're converting
-        If cboApplication.Text = "PLATS" Then
-            WriteLogEntry("Converting images and data for Plats...")
-            ConvertPlats(ConSQL, ConIMG)
-        End If
-        If cboApplication.Text = "CRN_REC" Then
-            WriteLogEntry("Converting images and data for Corner Records...")
-            ConvertCornerRec(ConSQL, ConIMG)
-        End If
-        If cboApplication.Text = "TRACT" Then
-            WriteLogEntry("Converting images and data for Tracts...")
-            ConvertGrantorGranteeIndex(ConSQL, ConIMG)
-        End If
-        If cboApplication.Text = "REAL" Then
-            WriteLogEntry("Converting images and data for Real Estate...")
-            ConvertReal(ConSQL, ConIMG)
-        End If
-        If cboApplication.Text = "REAL_ARCHIVE" Then
-            WriteLogEntry("Converting images and data for Real Estate Archives...")
-            ConvertRealArchive(ConSQL, ConIMG)
-        End If
-        If cboApplication.Text = "REAL_ARCHIVE2" Then
-            WriteLogEntry("Converting images and data for additional Real Estate Archives...")
-            ' REAL_ARCHIVE2 uses the same routine as REAL_ARCHIVE; only the log text differs.
-            ConvertRealArchive(ConSQL, ConIMG)
-        End If
-        If cboApplication.Text = "MISC" Then
-            WriteLogEntry("Converting images and data for Misc...")
-            ConvertMisc(ConSQL, ConIMG)
-        End If
-        If cboApplication.Text = "UCC" Then
-            WriteLogEntry("Converting images and data for UCC...")
-            ConvertUCC(ConSQL, ConIMG)
-        End If
-        If cboApplication.Text = "WARD_COUNTY" Then
-            WriteLogEntry("Converting images and data for Ward County...")
-            ConvertWard(ConSQL, ConIMG)
-        End If
-        If cboApplication.Text = "GRANTOR-GRANTEE" Then
-            WriteLogEntry("Converting images and data for Grantor-Grantee...")
-            ConvertGrantorGrantee(ConSQL, ConIMG)
-        End If
+            'check the application dropdown to see what we're converting
+            If cboApplication.Text = "PLATS" Then
+                WriteLogEntry("Converting images and data for Plats...")
+                ConvertPlats(ConSQL, ConIMG)
+            End If
+            If cboApplication.Text = "CRN_REC" Then
+                WriteLogEntry("Converting images and data for Corner Records...")
+                ConvertCornerRec(ConSQL, ConIMG)
+            End If
+            If cboApplication.Text = "TRACT" Then
+                WriteLogEntry("Converting images and data for Tracts...")
+                ConvertGrantorGranteeIndex(ConSQL, ConIMG)
+            End If
+            If cboApplication.Text = "REAL" Then
+                WriteLogEntry("Converting images and data for Real Estate...")
+                ConvertReal(ConSQL, ConIMG)
+            End If
+            If cboApplication.Text = "REAL_ARCHIVE" Then
+                WriteLogEntry("Converting images and data for Real Estate Archives...")
+                ConvertRealArchive(ConSQL, ConIMG)
+            End If
+            If cboApplication.Text = "REAL_ARCHIVE2" Then
+                WriteLogEntry("Converting images and data for additional Real Estate Archives...")
+                ' REAL_ARCHIVE2 uses the same routine as REAL_ARCHIVE; only the log text differs.
+                ConvertRealArchive(ConSQL, ConIMG)
+            End If
+            If cboApplication.Text = "MISC" Then
+                WriteLogEntry("Converting images and data for Misc...")
+                ConvertMisc(ConSQL, ConIMG)
+            End If
+            If cboApplication.Text = "UCC" Then
+                WriteLogEntry("Converting images and data for UCC...")
+                ConvertUCC(ConSQL, ConIMG)
+            End If
+            If cboApplication.Text = "WARD_COUNTY" Then
+                WriteLogEntry("Converting images and data for Ward County...")
+                ConvertWard(ConSQL, ConIMG)
+            End If
+            If cboApplication.Text = "GRANTOR-GRANTEE" Then
+                WriteLogEntry("Converting images and data for Grantor-Grantee...")
+                ConvertGrantorGrantee(ConSQL, ConIMG)
+            End If
 
-        If cboApplication.Text = "REC01_RE2" Or cboApplication.Text = "REC01_RE3" Then
-            WriteLogEntry("Converting images and data...")
-            ConvertLOW(ConSQL, ConIMG)
-        End If
+            If cboApplication.Text = "REC01_RE2" Or cboApplication.Text = "REC01_RE3" Then
+                WriteLogEntry("Converting images and data...")
+                ConvertLOW(ConSQL, ConIMG)
+            End If
 
-        ' ConvertFidlar is the conversion of the FIDLAR application.
-        If cboApplication.Text = "FIDLAR" Then
-            WriteLogEntry("Converting FIDLAR images and data...")
-            ConvertFidlar(ConSQL, ConIMG)
-        End If
+            ' ConvertFidlar is the conversion of the FIDLAR application.
+            If cboApplication.Text = "FIDLAR" Then
+                WriteLogEntry("Converting FIDLAR images and data...")
+                ConvertFidlar(ConSQL, ConIMG)
+            End If
 
-        'check the checkbox for converting generic images IE no data records
-        If chkImages.Checked = True Then
-            WriteLogEntry("Converting Images...")
-            ' Images without data records are converted using the destination connection as both
-            ' source and target.
-            ConvertFidlar(ConIMG, ConIMG)
-        End If
+            'check the checkbox for converting generic images IE no data records
+            If chkImages.Checked = True Then
+                WriteLogEntry("Converting Images...")
+                ' Images without data records are converted using the destination connection as both
+                ' source and target.
+                ConvertFidlar(ConIMG, ConIMG)
+            End If
 
-        ' When mWarning is set, the end entry is skipped and no completion message is shown.
-        If mWarning = False Then
-            WriteLogEntry("End conversion [" & Now.ToShortDateString & " " & Now.ToLongTimeString & "]" & Environment.NewLine & Environment.NewLine)
-            mLogWriter.Flush()
-            UpdateStatus("Conversion complete!", True)
-            MessageBox.Show("Done!")
-        End If
-        mLogWriter.Close()
+            ' When mWarning is set, the end entry is skipped and no completion message is shown.
+            If mWarning = False Then
+                WriteLogEntry("End conversion [" & Now.ToShortDateString & " " & Now.ToLongTimeString & "]" & Environment.NewLine & Environment.NewLine)
+                mLogWriter.Flush()
+                UpdateStatus("Conversion complete!", True)
+                MessageBox.Show("Done!")
+            End If
+        Finally
+            If mLogWriter IsNot Nothing Then mLogWriter.Close()
 
-        ' The cursor and form controls are restored only after every selected conversion has
-        ' finished.
-        Me.Cursor = Cursors.Default
-        SetFormState(True)
+            ' The cursor and form controls are restored after every selected conversion has
+            ' finished or one of them has failed.
+            Me.Cursor = Cursors.Default
+            SetFormState(True)
 
-        ConIMG.Close()
-        ConIMG.Dispose()
+            ConSQL.Close()
+            ConIMG.Close()
+            ConIMG.Dispose()
+        End Try
     End Sub
 
 End Class

@@ -115,8 +115,8 @@ Partial Public Class frmMain
             dmID = Val(objDB.Item("docid") & "")
             numobject = Val(objDB.Item("numobjects") & "")
             name1 = objDB.Item("field5") & ""
-            ' Dates before 1800 are logged and replaced with 1/1/1900 before any insert uses them.
-            dol = DateValue(objDB.Item("field3"))
+            ' A null date, and a date before 1800 (logged), become 1/1/1900 before any insert uses them.
+            dol = If(IsDBNull(objDB.Item("field3")), CDate("1/1/1900"), DateValue(objDB.Item("field3")))
             If dol.Year < 1800 Then
                 WriteLogEntry(docnum & "> invalid record date " & dol & ". Defaulting to 1/1/1900.")
                 dol = CDate("1/1/1900")
@@ -307,7 +307,12 @@ Partial Public Class frmMain
                                                     dirres = True
                                                 End Try
                                             Else
-                                                File.Copy(fi.FullName, fullpath & "\" & objectfile, True)
+                                                Try
+                                                    File.Copy(fi.FullName, fullpath & "\" & objectfile, True)
+                                                Catch ex
+                                                    WriteLogEntry(objectfile & " image file could not be copied")
+                                                    dirres = True
+                                                End Try
                                             End If
 
                                             '   copy/existing to skip

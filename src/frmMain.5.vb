@@ -154,7 +154,7 @@ Partial Public Class frmMain
         While rsSrc.Read()
 
             lSrcDocID = Val(rsSrc("docid") & "")
-            sDocNumber = Trim(rsSrc("field1")) & ""
+            sDocNumber = Trim(rsSrc("field1") & "")
             sFileNumber = ""
             sBook = rsSrc("field2") & ""
             sPage = rsSrc("field3") & ""
@@ -317,7 +317,12 @@ Partial Public Class frmMain
                                             bOverWrite = True
                                         End Try
                                     Else
-                                        IO.File.Copy(fiFile.FullName, sDestPath & "\" & sRelFileName, True)
+                                        Try
+                                            IO.File.Copy(fiFile.FullName, sDestPath & "\" & sRelFileName, True)
+                                        Catch ex As Exception
+                                            WriteLogEntry(sRelFileName & " image file could not be copied")
+                                            bOverWrite = True
+                                        End Try
                                     End If
                                 ElseIf radCopySkip.Checked Then
                                     ' Copy without overwrite throws when the target exists. That
@@ -336,9 +341,9 @@ Partial Public Class frmMain
                                         bOverWrite = True
                                     End Try
                                 End If
-                                ' Annotations are applied to the destination file even when the
-                                ' copy was skipped because the file already existed.
-                                If chkConvertAnnotations.Checked Then
+                                ' Annotations are skipped when the copy or move failed, so a file
+                                ' already there is not annotated again.
+                                If chkConvertAnnotations.Checked AndAlso Not bOverWrite Then
                                     Try
                                         axAnn.AddAnnotations(lObjID, sDestPath & "\" & sRelFileName, True)
                                     Catch ex As Exception

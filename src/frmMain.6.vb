@@ -91,8 +91,8 @@ Partial Public Class frmMain
             lSrcDocID = Val(rsSrcDocs("docid") & "")
 
             Dim sNumber As String = sDocNumber & String.Empty
-            sNumber = sNumber.Replace("[field1]", Trim(rsSrcDocs("field1")))
-            sNumber = sNumber.Replace("[field2]", Trim(rsSrcDocs("field2")))
+            sNumber = sNumber.Replace("[field1]", Trim(rsSrcDocs("field1") & String.Empty))
+            sNumber = sNumber.Replace("[field2]", Trim(rsSrcDocs("field2") & String.Empty))
 
             ''update book transposition
             instID = ""
@@ -244,7 +244,12 @@ Partial Public Class frmMain
                                             copyFailed = True
                                         End Try
                                     Else
-                                        IO.File.Copy(foundFile.FullName, curDir & "\" & sFileName, True)
+                                        Try
+                                            IO.File.Copy(foundFile.FullName, curDir & "\" & sFileName, True)
+                                        Catch ex As Exception
+                                            Me.WriteLogEntry(sFileName & " image file could not be copied")
+                                            copyFailed = True
+                                        End Try
                                     End If
                                 ElseIf Me.radCopySkip.Checked Then
                                     Try
@@ -262,9 +267,9 @@ Partial Public Class frmMain
                                     End Try
                                 End If
                                 'convert annotations
-                                If Me.chkConvertAnnotations.Checked Then
+                                If Me.chkConvertAnnotations.Checked AndAlso Not copyFailed Then
                                     Try
-                                        ' Runs whether or not the copy above succeeded.
+                                        ' Runs only when the copy above succeeded.
                                         anns.AddAnnotations(objSrcID, curDir & "\" & sFileName, True)
                                     Catch ex As Exception
                                         Me.WriteLogEntry(sNumber & "> Error converting annotations: " & foundFile.FullName)

@@ -117,7 +117,7 @@ Partial Public Class frmMain
         Do While rDocs.Read
             Dim tx1 As String
             iSrcDocID = Val(rDocs.Item("docid") & "")
-            sFileNum = Trim(rDocs.Item("field1")) & ""
+            sFileNum = Trim(rDocs.Item("field1") & "")
 
             sImgFileName = ""
             sSection = rDocs.Item("field2") & ""
@@ -327,7 +327,12 @@ Partial Public Class frmMain
                                             bLastImageExp = True
                                         End Try
                                     Else
-                                        File.Copy(fiImage.FullName, sImagePath & "\" & sImgFileName, True)
+                                        Try
+                                            File.Copy(fiImage.FullName, sImagePath & "\" & sImgFileName, True)
+                                        Catch ex As Exception
+                                            WriteLogEntry(sImgFileName & " image file could not be copied")
+                                            bLastImageExp = True
+                                        End Try
                                     End If
                                 ElseIf radCopySkip.Checked = True Then
                                     Try
@@ -352,7 +357,7 @@ Partial Public Class frmMain
                                 End If
 
                                 'Convert annotations
-                                If chkConvertAnnotations.Checked Then
+                                If chkConvertAnnotations.Checked AndAlso Not bLastImageExp Then
                                     Try
                                         ' Annotations are applied to the new destination file
                                         ' using the source object id. A failure is logged and does

@@ -86,6 +86,7 @@ Partial Public Class frmMain
         If Me.txtDocNumber.Text = "" Then
             MessageBox.Show("Please enter a numeric value in the Document Number field")
             mWarning = True
+            srcDTdt.Close()
             Exit Sub
         End If
         Dim imageFolderNameTemp As String
@@ -257,7 +258,12 @@ Partial Public Class frmMain
                                             abort = True
                                         End Try
                                     Else
-                                        File.Copy(subFile.FullName, destDir & "\" & srcFilePP, True)
+                                        Try
+                                            File.Copy(subFile.FullName, destDir & "\" & srcFilePP, True)
+                                        Catch ex As Exception
+                                            WriteLogEntry(srcFilePP & " image file could not be copied")
+                                            abort = True
+                                        End Try
                                     End If
                                 Else
                                     If Me.radCopySkip.Checked Then
@@ -280,7 +286,7 @@ Partial Public Class frmMain
                                         End Try
                                     End If
                                 End If
-                                If Me.chkConvertAnnotations.Checked = True Then
+                                If Me.chkConvertAnnotations.Checked = True AndAlso Not abort Then
                                     Try
                                         ' Annotation errors are only logged, and the page still
                                         ' gets its Images row.

@@ -102,10 +102,9 @@ Partial Public Class frmMain
             iSrcDocID = Val(drTotal("docid") & "")
 
             strDocNum = strDocNumFormat & String.Empty
-            ' CStr throws on a null field1 or field2 here. The lines below turn nulls into empty
-            ' text by appending "".
-            strDocNum = strDocNum.Replace("[field1]", Trim(CStr(drTotal("field1"))))
-            strDocNum = strDocNum.Replace("[field2]", Trim(CStr(drTotal("field2"))))
+            ' Appending "" turns a null field1 or field2 into empty text.
+            strDocNum = strDocNum.Replace("[field1]", Trim(CStr(drTotal("field1") & "")))
+            strDocNum = strDocNum.Replace("[field2]", Trim(CStr(drTotal("field2") & "")))
 
             strFName = ""
 
@@ -265,7 +264,12 @@ Partial Public Class frmMain
                                             bCreateDirectory = True
                                         End Try
                                     Else
-                                        File.Copy(ObjectFile.FullName, strDestFolder2 & "\" & strImageFName, True)
+                                        Try
+                                            File.Copy(ObjectFile.FullName, strDestFolder2 & "\" & strImageFName, True)
+                                        Catch ex As Exception
+                                            WriteLogEntry(strImageFName & " image file could not be copied")
+                                            bCreateDirectory = True
+                                        End Try
                                     End If
                                 ElseIf radCopySkip.Checked Then
                                     Try
@@ -285,7 +289,7 @@ Partial Public Class frmMain
 
                                 ' Annotation failures are logged and do not stop the image or the
                                 ' Images row.
-                                If chkConvertAnnotations.Checked = True Then
+                                If chkConvertAnnotations.Checked = True AndAlso Not bCreateDirectory Then
                                     Try
                                         objAnnotations.AddAnnotations(iObjectID, strDestFolder2 & "\" & strImageFName, True)
                                     Catch ex As Exception

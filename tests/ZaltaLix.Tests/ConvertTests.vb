@@ -107,6 +107,8 @@ Public Class ConvertTests
             Assert.Equal({"Done!"}, Convert(srv, "REAL_ARCHIVE2"))
             Assert.Equal("object 2", File.ReadAllText(srv.PlacedPage("2002/Apr/16", "A-2-0001.tif")))
             AssertLogged(srv, "Converting images and data for additional Real Estate Archives...")
+            Assert.Equal({"Done!"}, Convert(srv, "REAL_ARCHIVE"))
+            Assert.Single(srv.Rows("docpro", "SELECT * FROM DocInstruments JOIN Documents USING (DocID) WHERE DocNumber = 'A-1'"))
         End Using
     End Sub
 
@@ -202,6 +204,39 @@ Public Class ConvertTests
         End Using
     End Sub
 
+    <Theory>
+    <InlineData("PLATS", "PLATS", 9, "", "xtender", "")>
+    <InlineData("CRN_REC", "CNR_REC", 4, "", "xtender", "")>
+    <InlineData("TRACT", "TRACT", 2, "TR[field1]-[field2]", "xtender", "TR-")>
+    <InlineData("REAL", "REAL", 4, "", "xtender", "")>
+    <InlineData("REAL_ARCHIVE", "REAL_ARCHIVE", 4, "", "xtender", "")>
+    <InlineData("MISC", "MISC", 2, "[field1]-[field2]", "xtender", "-")>
+    <InlineData("UCC", "UCC", 3, "", "xtender", "")>
+    <InlineData("WARD_COUNTY", "SAMPLE_REGION", 2, "[field2]_[field1]", "xtender", "_")>
+    <InlineData("REC01_RE2", "REC01_RE2", 2, "", "dbo", "")>
+    <InlineData("FIDLAR", "REAL", 4, "", "xtender", "")>
+    Public Sub NullIndexFieldsConvertAsEmptyText(ByVal appName As String, ByVal folder As String, ByVal fieldCount As Integer,
+                                                 ByVal docNumber As String, ByVal schema As String, ByVal expected As String)
+        Using srv As New StandIn
+            srv.AddApp(1, appName, folder, fieldCount, Enumerable.Repeat(CObj(DBNull.Value), fieldCount).Concat({CObj(5000)}).ToArray())
+            Assert.Equal({"Done!"}, Convert(srv, appName, docNumber, schema))
+            Assert.Equal({expected}, srv.Rows("docpro", "SELECT DocNumber FROM Documents"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AConvertThatFailsGivesTheWindowBackWithItsLogWritten()
+        Using srv As New StandIn, w As New Window
+            srv.AddApp(1, "MISC", "MISC", 2, {"M1", "A", 5})
+            w.Open(srv, "MISC")
+            w.Type(w.Form.txtSrcDatabase, "missing")
+            Assert.Throws(Of FileNotFoundException)(Sub() w.Form.btnConvert.PerformClick())
+            Assert.True(w.Form.btnConvert.Enabled)
+            Assert.Equal(Cursors.Default, w.Form.Cursor)
+            Assert.StartsWith("Begin conversion [", srv.Log())
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>The image options, a second run and Convert Annotations left unchecked.</summary>
@@ -237,6 +272,21 @@ Public Class ImageOptionTests
             Convert(w, w.Form.radMove)
             Assert.Equal("object 5000", File.ReadAllText(page))
             Assert.False(File.Exists(srv.Bin("REAL", 5000)))
+            Assert.False(File.Exists(page & ".ann"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub APageKeptFromAnEarlierRunIsNotAnnotatedAgain()
+        Using srv As New StandIn, w As New Window
+            srv.AddApp(1, "REAL", "REAL", 4, {"R-1", "3/15/2001", "B7", "P9", 5000})
+            w.Open(srv, "REAL")
+            Dim page = srv.PlacedPage("2001/Mar/15", "R-1-0001.tif")
+            Directory.CreateDirectory(Path.GetDirectoryName(page))
+            File.WriteAllText(page, "kept")
+            w.Form.chkConvertAnnotations.Checked = True
+            Convert(w, w.Form.radCopySkip)
+            Assert.Equal("kept", File.ReadAllText(page))
             Assert.False(File.Exists(page & ".ann"))
         End Using
     End Sub
