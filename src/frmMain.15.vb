@@ -283,7 +283,7 @@ Partial Public Class frmMain
                                             fileNotFound = True
                                         End Try
                                     Else
-                                        'file is not there so no filenotfound
+                                        'file is not there, so only a failed copy sets filenotfound
                                         Try
                                             IO.File.Copy(oFile.FullName, sTmpHold & "\" & sImageName, True)
                                         Catch ex As Exception
