@@ -3,7 +3,7 @@ Partial Public Class frmMain
 
 #Region " OPERATIONS "
 
-#Region " Grantor Grantee Convert Index "
+#Region " Convert Tract "
 
     ''' <summary>
     ''' For each row of the xtender table named by sDTname, builds a document number, creates the
@@ -11,7 +11,7 @@ Partial Public Class frmMain
     ''' image listed in sDLname and records it in Images. sDTname and sDLname must be set before
     ''' this is called.
     ''' </summary>
-    Public Sub ConvertGrantorGranteeIndex(ByVal conSrc As OleDb.OleDbConnection, ByVal condest As OleDb.OleDbConnection)
+    Public Sub ConvertTract(ByVal conSrc As OleDb.OleDbConnection, ByVal condest As OleDb.OleDbConnection)
         Dim srcDocsCmd As New OleDb.OleDbCommand
         Dim srcImagesCmd As New OleDb.OleDbCommand
         Dim srcPathCmd As New OleDb.OleDbCommand

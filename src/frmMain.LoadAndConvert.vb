@@ -312,7 +312,7 @@ Partial Public Class frmMain
             End If
             If cboApplication.Text = "TRACT" Then
                 WriteLogEntry("Converting images and data for Tracts...")
-                ConvertGrantorGranteeIndex(ConSQL, ConIMG)
+                ConvertTract(ConSQL, ConIMG)
             End If
             If cboApplication.Text = "REAL" Then
                 WriteLogEntry("Converting images and data for Real Estate...")
