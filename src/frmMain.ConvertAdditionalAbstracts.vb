@@ -36,7 +36,7 @@ Partial Public Class frmMain
         dtAmend = New DataTable
         dtAmend2 = New DataTable
         Dim objectfile As String = ""
-        Dim dirres As Boolean
+        Dim bCopyFailed As Boolean
         Dim objID As Integer
         Dim alf, atf As Integer                 ' source path ids for images
         Dim dlfile As Integer
@@ -264,7 +264,7 @@ Partial Public Class frmMain
                         ' here after the DocInstruments insert has already used it.
                         bbook = pagenum.ToString().PadLeft(4, "0")
                         dlobjid = Val(objRow("objectid") & "")
-                        dirres = False
+                        bCopyFailed = False
 
                         '   get oid/page number directory for blob file (based on convention object/(page/(#)).(bin||tif))
                         'This is the directory we grab all of the files from.
@@ -304,14 +304,14 @@ Partial Public Class frmMain
                                                     File.Copy(fi.FullName, fullpath & "\" & objectfile, True)
                                                 Catch fron                  ' on existing file, continue
                                                     WriteLogEntry("Overwriting file " & objectfile)
-                                                    dirres = True
+                                                    bCopyFailed = True
                                                 End Try
                                             Else
                                                 Try
                                                     File.Copy(fi.FullName, fullpath & "\" & objectfile, True)
                                                 Catch ex
                                                     WriteLogEntry(objectfile & " image file could not be copied")
-                                                    dirres = True
+                                                    bCopyFailed = True
                                                 End Try
                                             End If
 
@@ -324,7 +324,7 @@ Partial Public Class frmMain
                                                 File.Copy(fi.FullName, fullpath & "\" & objectfile)
                                             Catch ex
                                                 WriteLogEntry(objectfile & " image file already exists")
-                                                dirres = True
+                                                bCopyFailed = True
                                             End Try
 
                                         Else                                    ' copy/nothing selected = move
@@ -335,7 +335,7 @@ Partial Public Class frmMain
                                                 File.Move(fi.FullName, fullpath & "\" & objectfile)
                                             Catch ex
                                                 WriteLogEntry(objectfile & " image file already exists")
-                                                dirres = True
+                                                bCopyFailed = True
                                             End Try
                                         End If
 

@@ -16,7 +16,7 @@ Partial Public Class frmMain
         Dim rDocs As OleDb.OleDbDataReader
         Dim rLinks As OleDb.OleDbDataReader
         Dim objAnnoConn As New AXAnnotations
-        Dim bLastImageExp As Boolean
+        Dim bCopyFailed As Boolean
 
         Dim sDestImagePath As String = String.Empty
         Dim sRelativeDestFolder As String = String.Empty
@@ -280,7 +280,7 @@ Partial Public Class frmMain
                 iPage = Val(rLinks.Item("pagenum") & "")
                 sPageNum = iPage.ToString.PadLeft(4, "0")
                 iObjID = Val(rLinks.Item("objectid") & "")
-                bLastImageExp = False
+                bCopyFailed = False
 
                 'Get source path
                 sSrcFilePath = sSrcPath & "\" & Int(iObjID / 1024)
@@ -324,14 +324,14 @@ Partial Public Class frmMain
                                             File.Copy(fiImage.FullName, sImagePath & "\" & sImgFileName, True)
                                         Catch ex As Exception
                                             WriteLogEntry("Overwriting file " & sImgFileName)
-                                            bLastImageExp = True
+                                            bCopyFailed = True
                                         End Try
                                     Else
                                         Try
                                             File.Copy(fiImage.FullName, sImagePath & "\" & sImgFileName, True)
                                         Catch ex As Exception
                                             WriteLogEntry(sImgFileName & " image file could not be copied")
-                                            bLastImageExp = True
+                                            bCopyFailed = True
                                         End Try
                                     End If
                                 ElseIf radCopySkip.Checked = True Then
@@ -342,7 +342,7 @@ Partial Public Class frmMain
                                         File.Copy(fiImage.FullName, sImagePath & "\" & sImgFileName)
                                     Catch ex As Exception
                                         WriteLogEntry(sImgFileName & " image file already exists")
-                                        bLastImageExp = True
+                                        bCopyFailed = True
                                     End Try
                                 Else
                                     Try
@@ -352,12 +352,12 @@ Partial Public Class frmMain
                                         File.Move(fiImage.FullName, sImagePath & "\" & sImgFileName)
                                     Catch ex As Exception
                                         WriteLogEntry(sImgFileName & " image file already exists")
-                                        bLastImageExp = True
+                                        bCopyFailed = True
                                     End Try
                                 End If
 
                                 'Convert annotations
-                                If chkConvertAnnotations.Checked AndAlso Not bLastImageExp Then
+                                If chkConvertAnnotations.Checked AndAlso Not bCopyFailed Then
                                     Try
                                         ' Annotations are applied to the new destination file
                                         ' using the source object id. A failure is logged and does

@@ -37,7 +37,7 @@ Partial Public Class frmMain
         Dim sWorldClass As String
         Dim iSGindex As Integer
         Dim sTiffName As String
-        Dim bOverwrite As Boolean
+        Dim bCopyFailed As Boolean
         Dim dRecordDate As Date
         Dim objID As Integer
         Dim iAnnPath As Integer
@@ -253,7 +253,7 @@ Partial Public Class frmMain
                 iPageNum = Val(readAEBin("pagenum") & "")
                 sPagenum = iPageNum.ToString.PadLeft(4, "0")
                 objID = Val(readAEBin("objectid") & "")
-                bOverwrite = False
+                bCopyFailed = False
 
                 ' Objects are grouped 1024 per subfolder, e.g. object 5000 is looked for in
                 ' subfolder 4.
@@ -295,14 +295,14 @@ Partial Public Class frmMain
                                             File.Copy(fiBin.FullName, sDischargePath & "\" & sTiffName, True)
                                         Catch aex As Exception
                                             WriteLogEntry("Overwriting file " & sTiffName)
-                                            bOverwrite = True
+                                            bCopyFailed = True
                                         End Try
                                     Else
                                         Try
                                             File.Copy(fiBin.FullName, sDischargePath & "\" & sTiffName, True)
                                         Catch aex As Exception
                                             WriteLogEntry(sTiffName & " image file could not be copied")
-                                            bOverwrite = True
+                                            bCopyFailed = True
                                         End Try
                                     End If
                                 ElseIf radCopySkip.Checked Then
@@ -310,20 +310,20 @@ Partial Public Class frmMain
                                         File.Copy(fiBin.FullName, sDischargePath & "\" & sTiffName)
                                     Catch aex As Exception
                                         WriteLogEntry(sTiffName & " image file already exists")
-                                        bOverwrite = True
+                                        bCopyFailed = True
                                     End Try
                                 Else
                                     Try
                                         File.Move(fiBin.FullName, sDischargePath & "\" & sTiffName)
                                     Catch axe As Exception
                                         WriteLogEntry(sTiffName & " image file already exists")
-                                        bOverwrite = True
+                                        bCopyFailed = True
                                     End Try
                                 End If
 
                                 ' This runs only when the copy or move above succeeded. An
                                 ' annotation failure is logged and does not stop the page.
-                                If chkConvertAnnotations.Checked AndAlso Not bOverwrite Then
+                                If chkConvertAnnotations.Checked AndAlso Not bCopyFailed Then
                                     Try
                                         axAnnotations.AddAnnotations(objID, sDischargePath & "\" & sTiffName, True)
                                     Catch aex As Exception

@@ -18,7 +18,7 @@ Partial Public Class frmMain
         Dim dt As New DataTable
         Dim dtInst As DataTable
         Dim annConverter As New AXAnnotations
-        Dim bOverwrite As Boolean = False
+        Dim bCopyFailed As Boolean = False
         Dim sSourcePath As String
         Dim sDestPath As String
         Dim sTargetPath As String
@@ -265,7 +265,7 @@ Partial Public Class frmMain
                 iPageNum = Val(drPages("pagenum") & "")
                 sPage = iPageNum.ToString.PadLeft(4, "0")
                 iObjID = Val(drPages("objectid") & "")
-                bOverwrite = False
+                bCopyFailed = False
                 ' Objects are stored in subfolders of 1024; Int of the division gives the folder,
                 ' so objectid 5000 gives 5000/1024 = 4.88, folder "4", under the "\0" base from
                 ' sCurPath.
@@ -300,14 +300,14 @@ Partial Public Class frmMain
                                             IO.File.Copy(fileFound.FullName, sTargetPath & "\" & sFileName, True)
                                         Catch ex As Exception
                                             Call WriteLogEntry("Overwriting file " & sFileName)
-                                            bOverwrite = True
+                                            bCopyFailed = True
                                         End Try
                                     Else
                                         Try
                                             IO.File.Copy(fileFound.FullName, sTargetPath & "\" & sFileName, True)
                                         Catch ex As Exception
                                             Call WriteLogEntry(sFileName & " image file could not be copied")
-                                            bOverwrite = True
+                                            bCopyFailed = True
                                         End Try
                                     End If
                                 Else
@@ -318,7 +318,7 @@ Partial Public Class frmMain
                                             IO.File.Copy(fileFound.FullName, sTargetPath & "\" & sFileName)
                                         Catch ex As Exception
                                             Call WriteLogEntry(sFileName & " image file already exists")
-                                            bOverwrite = True
+                                            bCopyFailed = True
                                         End Try
                                     Else
                                         Try
@@ -327,14 +327,14 @@ Partial Public Class frmMain
                                             IO.File.Move(fileFound.FullName, sTargetPath & "\" & sFileName)
                                         Catch ex As Exception
                                             Call WriteLogEntry(sFileName & " image file already exists")
-                                            bOverwrite = True
+                                            bCopyFailed = True
                                         End Try
                                     End If
                                 End If
                                 '-------------------------------------------------------------------------------
                                 '   Annotation conversion
                                 '-------------------------------------------------------------------------------
-                                If chkConvertAnnotations.Checked = True AndAlso Not bOverwrite Then
+                                If chkConvertAnnotations.Checked = True AndAlso Not bCopyFailed Then
                                     ' Annotations are skipped when the copy or move above failed.
                                     Try
                                         annConverter.AddAnnotations(iObjID, sTargetPath & "\" & sFileName, True) 'convert annotations

@@ -218,7 +218,7 @@ Partial Public Class frmMain
                 pageNumberTemp = pageNumber.ToString.PadLeft(4, "0")
                 objectID = Val(srcDLdt("objectid") & "")
 
-                Dim abort As Boolean = False
+                Dim bCopyFailed As Boolean = False
                 Dim srcSubDir As String
                 ' Source files are grouped 1024 objects per subfolder. For example, objectID 2500
                 ' gives Int(2.44) = 2, so the folder is ...\0\2.
@@ -255,14 +255,14 @@ Partial Public Class frmMain
                                             File.Copy(subFile.FullName, destDir & "\" & srcFilePP, True)
                                         Catch ex As Exception
                                             WriteLogEntry("Overwriting file " & srcFilePP)
-                                            abort = True
+                                            bCopyFailed = True
                                         End Try
                                     Else
                                         Try
                                             File.Copy(subFile.FullName, destDir & "\" & srcFilePP, True)
                                         Catch ex As Exception
                                             WriteLogEntry(srcFilePP & " image file could not be copied")
-                                            abort = True
+                                            bCopyFailed = True
                                         End Try
                                     End If
                                 Else
@@ -273,7 +273,7 @@ Partial Public Class frmMain
                                             File.Copy(subFile.FullName, destDir & "\" & srcFilePP)
                                         Catch ex As Exception
                                             WriteLogEntry(srcFilePP & " image file already exists")
-                                            abort = True
+                                            bCopyFailed = True
                                         End Try
                                     Else
                                         Try
@@ -282,11 +282,11 @@ Partial Public Class frmMain
                                             File.Move(subFile.FullName, destDir & "\" & srcFilePP)
                                         Catch ex As Exception
                                             WriteLogEntry(srcFilePP & " image file already exists")
-                                            abort = True
+                                            bCopyFailed = True
                                         End Try
                                     End If
                                 End If
-                                If Me.chkConvertAnnotations.Checked = True AndAlso Not abort Then
+                                If Me.chkConvertAnnotations.Checked = True AndAlso Not bCopyFailed Then
                                     Try
                                         ' Annotation errors are only logged, and the page still
                                         ' gets its Images row.

@@ -46,7 +46,7 @@ Partial Public Class frmMain
         Dim iSrcPathID As Integer
         Dim iDestPathID As Integer
         Dim objAnnotations As New AXAnnotations
-        Dim blnFileExists As Boolean
+        Dim bCopyFailed As Boolean
 
         strBook = String.Empty
         strPage = String.Empty
@@ -248,7 +248,7 @@ Partial Public Class frmMain
                 strFormattedPageNum = iPageNum.ToString.PadLeft(4, "0")
                 iObjectID = Val(drImages("objectid") & "")
 
-                blnFileExists = False
+                bCopyFailed = False
 
                 ' Source files are bucketed 1024 objects per folder: object ID 3000 gives
                 ' Int(2.93) = 2, so its file is searched in sDestPath\2.
@@ -294,14 +294,14 @@ Partial Public Class frmMain
                                             System.IO.File.Copy(File.FullName, sDestImageFolder & "\" & strImagePrefix, True)
                                         Catch ex As Exception
                                             WriteLogEntry("Overwriting file " & strImagePrefix)
-                                            blnFileExists = True
+                                            bCopyFailed = True
                                         End Try
                                     Else
                                         Try
                                             System.IO.File.Copy(File.FullName, sDestImageFolder & "\" & strImagePrefix, True)
                                         Catch ex As Exception
                                             WriteLogEntry(strImagePrefix & " image file could not be copied")
-                                            blnFileExists = True
+                                            bCopyFailed = True
                                         End Try
                                     End If
 
@@ -311,7 +311,7 @@ Partial Public Class frmMain
                                         System.IO.File.Copy(File.FullName, sDestImageFolder & "\" & strImagePrefix)
                                     Catch ex As Exception
                                         WriteLogEntry(strImagePrefix & " image file already exists")
-                                        blnFileExists = True
+                                        bCopyFailed = True
                                     End Try
                                 Else
                                     ' Just move the file
@@ -319,13 +319,13 @@ Partial Public Class frmMain
                                         System.IO.File.Move(File.FullName, sDestImageFolder & "\" & strImagePrefix)
                                     Catch ex As Exception
                                         WriteLogEntry(strImagePrefix & " image file already exists")
-                                        blnFileExists = True
+                                        bCopyFailed = True
                                     End Try
                                 End If
 
                                 ' This runs after any of the three modes, unless the copy or move
                                 ' failed, and it works on the destination path.
-                                If chkConvertAnnotations.Checked AndAlso Not blnFileExists Then  ' Convert the Annotations
+                                If chkConvertAnnotations.Checked AndAlso Not bCopyFailed Then  ' Convert the Annotations
                                     Try
                                         objAnnotations.AddAnnotations(iObjectID, sDestImageFolder & "\" & strImagePrefix, True)
                                     Catch ex As Exception

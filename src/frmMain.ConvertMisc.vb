@@ -16,7 +16,7 @@ Partial Public Class frmMain
         Dim cmdDest As New OleDb.OleDbCommand
 
         Dim objAnnotations As New AXAnnotations
-        Dim bCreateDirectory As Boolean
+        Dim bCopyFailed As Boolean
         Dim drTotal As OleDbDataReader
         Dim drObjects As OleDbDataReader
         Dim dtInstruments As DataTable
@@ -221,7 +221,7 @@ Partial Public Class frmMain
                 strPg = iPages.ToString.PadLeft(4, "0"c)
                 iObjectID = Val(drObjects("objectid") & "")
 
-                bCreateDirectory = False
+                bCopyFailed = False
 
                 ' Source images are bucketed 1024 objects per subfolder. For example, object 2500
                 ' gives Int(2500 / 1024) = 2, so the file is looked for under ...\0\2.
@@ -261,14 +261,14 @@ Partial Public Class frmMain
                                             File.Copy(ObjectFile.FullName, strDestFolder2 & "\" & strImageFName, True)
                                         Catch ex As Exception
                                             WriteLogEntry("Overwriting file " & strImageFName)
-                                            bCreateDirectory = True
+                                            bCopyFailed = True
                                         End Try
                                     Else
                                         Try
                                             File.Copy(ObjectFile.FullName, strDestFolder2 & "\" & strImageFName, True)
                                         Catch ex As Exception
                                             WriteLogEntry(strImageFName & " image file could not be copied")
-                                            bCreateDirectory = True
+                                            bCopyFailed = True
                                         End Try
                                     End If
                                 ElseIf radCopySkip.Checked Then
@@ -276,20 +276,20 @@ Partial Public Class frmMain
                                         File.Copy(ObjectFile.FullName, strDestFolder2 & "\" & strImageFName)
                                     Catch ex As Exception
                                         WriteLogEntry(strImageFName & " image file already exists")
-                                        bCreateDirectory = True
+                                        bCopyFailed = True
                                     End Try
                                 Else
                                     Try
                                         File.Move(ObjectFile.FullName, strDestFolder2 & "\" & strImageFName)
                                     Catch ex As Exception
                                         WriteLogEntry(strImageFName & " image file already exists")
-                                        bCreateDirectory = True
+                                        bCopyFailed = True
                                     End Try
                                 End If
 
                                 ' Annotation failures are logged and do not stop the image or the
                                 ' Images row.
-                                If chkConvertAnnotations.Checked = True AndAlso Not bCreateDirectory Then
+                                If chkConvertAnnotations.Checked = True AndAlso Not bCopyFailed Then
                                     Try
                                         objAnnotations.AddAnnotations(iObjectID, strDestFolder2 & "\" & strImageFName, True)
                                     Catch ex As Exception

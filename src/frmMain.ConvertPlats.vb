@@ -95,7 +95,7 @@ Partial Public Class frmMain
         Dim sImageFolderName As String
         Dim sNote As String
         Dim sDate As String
-        Dim bOverWrite As Boolean
+        Dim bCopyFailed As Boolean
         Dim lObjID As Integer
         Dim sDepartment As String = String.Empty
         Dim sRelPath As String
@@ -286,7 +286,7 @@ Partial Public Class frmMain
                 ' written. Page 7 becomes "0007", so the file is DocNumber-0007.tif.
                 sPage = iPage.ToString.PadLeft(4, "0")
                 lObjID = Val(rsSrcPics("objectid") & "")
-                bOverWrite = False
+                bCopyFailed = False
                 sFileName = sSrcImagePath & "\" & Int(lObjID / 1024)
                 sRelFileName = sDocNumber & "-" & iPage.ToString.PadLeft(4, "0") & ".tif"
                 UpdateStatus("Converting images for doc " & sDocNumber, False)
@@ -314,14 +314,14 @@ Partial Public Class frmMain
                                             IO.File.Copy(fiFile.FullName, sDestPath & "\" & sRelFileName, True)
                                         Catch ex As Exception
                                             WriteLogEntry("Overwriting file " & sRelFileName)
-                                            bOverWrite = True
+                                            bCopyFailed = True
                                         End Try
                                     Else
                                         Try
                                             IO.File.Copy(fiFile.FullName, sDestPath & "\" & sRelFileName, True)
                                         Catch ex As Exception
                                             WriteLogEntry(sRelFileName & " image file could not be copied")
-                                            bOverWrite = True
+                                            bCopyFailed = True
                                         End Try
                                     End If
                                 ElseIf radCopySkip.Checked Then
@@ -331,19 +331,19 @@ Partial Public Class frmMain
                                         IO.File.Copy(fiFile.FullName, sDestPath & "\" & sRelFileName)
                                     Catch ex As Exception
                                         WriteLogEntry(sRelFileName & " image file already exists")
-                                        bOverWrite = True
+                                        bCopyFailed = True
                                     End Try
                                 Else
                                     Try
                                         IO.File.Move(fiFile.FullName, sDestPath & "\" & sRelFileName)
                                     Catch ex As Exception
                                         WriteLogEntry(sRelFileName & " image file already exists")
-                                        bOverWrite = True
+                                        bCopyFailed = True
                                     End Try
                                 End If
                                 ' Annotations are skipped when the copy or move failed, so a file
                                 ' already there is not annotated again.
-                                If chkConvertAnnotations.Checked AndAlso Not bOverWrite Then
+                                If chkConvertAnnotations.Checked AndAlso Not bCopyFailed Then
                                     Try
                                         axAnn.AddAnnotations(lObjID, sDestPath & "\" & sRelFileName, True)
                                     Catch ex As Exception

@@ -12,7 +12,7 @@ Partial Public Class frmMain
         Dim Cmd2 As New OleDbCommand 'Connect to paths table
         Dim CmdAE As New OleDbCommand  'Connect to destination db
         Dim ax As New AXAnnotations 'annotation object
-        Dim bStopAnnotation As Boolean
+        Dim bCopyFailed As Boolean
         Dim rs, rs1 As OleDbDataReader
         Dim dtRecDate As Date
         Dim PathID, DeptID, DeptInstrumentID, objID, DocID, SrcdocumentID, ImageID, origID, fPathID, InstrumentID, intPageNum, nPAges As Integer
@@ -202,7 +202,7 @@ Partial Public Class frmMain
 
                 origID = Val(rs1.Item("objectid") & "")
 
-                bStopAnnotation = False
+                bCopyFailed = False
                 ' Source images sit in folders of 1024 objects each, named by objectid
                 ' integer-divided by 1024. For example, objectid 5000 gives 5000/1024 = 4.88,
                 ' which Int truncates to folder "4".
@@ -234,14 +234,14 @@ Partial Public Class frmMain
                                             File.Copy(fi.FullName, dstPath & "\" & sImageName, True)
                                         Catch ex As Exception
                                             WriteLogEntry("Overwriting file " & sImageName)
-                                            bStopAnnotation = True
+                                            bCopyFailed = True
                                         End Try
                                     Else
                                         Try
                                             File.Copy(fi.FullName, dstPath & "\" & sImageName, True)
                                         Catch ex As Exception
                                             WriteLogEntry(sImageName & " image file could not be copied")
-                                            bStopAnnotation = True
+                                            bCopyFailed = True
                                         End Try
                                     End If
                                 ElseIf radCopySkip.Checked Then
@@ -251,7 +251,7 @@ Partial Public Class frmMain
                                         File.Copy(fi.FullName, dstPath & "\" & sImageName)
                                     Catch ex As Exception
                                         WriteLogEntry(sImageName & " image file already exists")
-                                        bStopAnnotation = True
+                                        bCopyFailed = True
                                     End Try
                                 Else
                                     Try
@@ -260,11 +260,11 @@ Partial Public Class frmMain
                                         File.Move(fi.FullName, dstPath & "\" & sImageName)
                                     Catch ex As Exception
                                         WriteLogEntry(sImageName & " image file already exists")
-                                        bStopAnnotation = True
+                                        bCopyFailed = True
                                     End Try
                                 End If
 
-                                If chkConvertAnnotations.Checked AndAlso Not bStopAnnotation Then
+                                If chkConvertAnnotations.Checked AndAlso Not bCopyFailed Then
                                     Try
                                         ' Annotations are applied to the copied target file, keyed
                                         ' by the source objectid.

@@ -20,7 +20,7 @@ Partial Public Class frmMain
         Dim kreader As OleDbDataReader
         Dim kimages As OleDbDataReader
         Dim ktable As DataTable
-        Dim bFlage As Boolean
+        Dim bCopyFailed As Boolean
         Dim dDate As Date
         Dim lPage As Integer
         Dim objXtndr As New AXAnnotations
@@ -195,7 +195,7 @@ Partial Public Class frmMain
                 lPage = Val(kimages("pagenum") & "")
                 sBegin = lPage.ToString.PadLeft(4, "0")
                 lObjectId = Val(kimages("objectid") & "")
-                bFlage = False
+                bCopyFailed = False
                 sImageSourcePath = sImagesSourcePath & "\" & Int(lObjectId / 1024)
                 sImageName = sOldFileName & "-" & lPage.ToString.PadLeft(4, "0") & ".tif"
                 UpdateStatus("Converting images for doc " & sOldFileName, False)
@@ -223,14 +223,14 @@ Partial Public Class frmMain
                                             File.Copy(srcFile.FullName, sPath & "\" & sImageName, True)
                                         Catch ex As Exception
                                             WriteLogEntry("Overwriting file " & sImageName)
-                                            bFlage = True
+                                            bCopyFailed = True
                                         End Try
                                     Else
                                         Try
                                             File.Copy(srcFile.FullName, sPath & "\" & sImageName, True)
                                         Catch ex As Exception
                                             WriteLogEntry(sImageName & " image file could not be copied")
-                                            bFlage = True
+                                            bCopyFailed = True
                                         End Try
                                     End If
                                 ElseIf Me.radCopySkip.Checked Then
@@ -238,18 +238,18 @@ Partial Public Class frmMain
                                         File.Copy(srcFile.FullName, sPath & "\" & sImageName)
                                     Catch ex As Exception
                                         WriteLogEntry(sImageName & " image file already exists")
-                                        bFlage = True
+                                        bCopyFailed = True
                                     End Try
                                 Else
                                     Try
                                         File.Move(srcFile.FullName, sPath & "\" & sImageName)
                                     Catch ex As Exception
                                         WriteLogEntry(sImageName & " image file already exists")
-                                        bFlage = True
+                                        bCopyFailed = True
                                     End Try
                                 End If
 
-                                If chkConvertAnnotations.Checked AndAlso Not bFlage Then
+                                If chkConvertAnnotations.Checked AndAlso Not bCopyFailed Then
                                     Try
                                         objXtndr.AddAnnotations(lObjectId, sPath & "\" & sImageName, True)
                                     Catch ex As Exception

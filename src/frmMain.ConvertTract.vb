@@ -207,7 +207,7 @@ Partial Public Class frmMain
                 Dim pnum As Integer = Val(rsSrcImages("pagenum") & "")
                 Dim newpnum As String = pnum.ToString.PadLeft(4, "0")
                 Dim objSrcID As Integer = Val(rsSrcImages("objectid") & "")
-                Dim copyFailed As Boolean = False
+                Dim bCopyFailed As Boolean = False
                 Dim sFolderPath As String = sActualImagePath & "\" & Int(objSrcID / 1024)
                 ' Target name is the document number plus the zero-padded page, e.g. "BK12-34"
                 ' page 3 gives "BK12-34-0003.tif".
@@ -241,14 +241,14 @@ Partial Public Class frmMain
                                             IO.File.Copy(foundFile.FullName, curDir & "\" & sFileName, True)
                                         Catch ex As Exception
                                             Me.WriteLogEntry("Overwriting file " & sFileName)
-                                            copyFailed = True
+                                            bCopyFailed = True
                                         End Try
                                     Else
                                         Try
                                             IO.File.Copy(foundFile.FullName, curDir & "\" & sFileName, True)
                                         Catch ex As Exception
                                             Me.WriteLogEntry(sFileName & " image file could not be copied")
-                                            copyFailed = True
+                                            bCopyFailed = True
                                         End Try
                                     End If
                                 ElseIf Me.radCopySkip.Checked Then
@@ -256,18 +256,18 @@ Partial Public Class frmMain
                                         IO.File.Copy(foundFile.FullName, curDir & "\" & sFileName)
                                     Catch ex As Exception
                                         Me.WriteLogEntry(sFileName & " image file already exists")
-                                        copyFailed = True
+                                        bCopyFailed = True
                                     End Try
                                 Else
                                     Try
                                         IO.File.Move(foundFile.FullName, curDir & "\" & sFileName)
                                     Catch ex As Exception
                                         Me.WriteLogEntry(sFileName & " image file already exists")
-                                        copyFailed = True
+                                        bCopyFailed = True
                                     End Try
                                 End If
                                 'convert annotations
-                                If Me.chkConvertAnnotations.Checked AndAlso Not copyFailed Then
+                                If Me.chkConvertAnnotations.Checked AndAlso Not bCopyFailed Then
                                     Try
                                         ' Runs only when the copy above succeeded.
                                         anns.AddAnnotations(objSrcID, curDir & "\" & sFileName, True)

@@ -19,7 +19,7 @@ Partial Public Class frmMain
         Dim cmdinsertimage As OleDbCommand = New OleDbCommand
         Dim olecmd As OleDbCommand = New OleDbCommand
         Dim axAnnot As New AXAnnotations
-        Dim bCopyNew As Boolean
+        Dim bCopyFailed As Boolean
         Dim rdr As OleDbDataReader
         Dim rdrL As OleDbDataReader
 
@@ -243,7 +243,7 @@ Partial Public Class frmMain
                 sPageNum = lPageNum.ToString.PadLeft(4, "0")
                 lObjectID = Val(rdrL("objectid") & "")
 
-                bCopyNew = False
+                bCopyFailed = False
 
                 ' Source objects are grouped 1024 per folder. Object id 5000 gives Int(4.88) = 4,
                 ' so the path ends in "...\UCC\0\4".
@@ -284,14 +284,14 @@ Partial Public Class frmMain
                                             File.Copy(fiImage.FullName, sImagePathS & "\" & sFileName, True)
                                         Catch ex As Exception
                                             WriteLogEntry("Overwriting file " & sFileName)
-                                            bCopyNew = True
+                                            bCopyFailed = True
                                         End Try
                                     Else
                                         Try
                                             File.Copy(fiImage.FullName, sImagePathS & "\" & sFileName, True)
                                         Catch ex As Exception
                                             WriteLogEntry(sFileName & " image file could not be copied")
-                                            bCopyNew = True
+                                            bCopyFailed = True
                                         End Try
                                     End If
                                 ElseIf radCopySkip.Checked() Then
@@ -299,19 +299,19 @@ Partial Public Class frmMain
                                         File.Copy(fiImage.FullName, sImagePathS & "\" & sFileName)
                                     Catch ex As Exception
                                         WriteLogEntry(sFileName & " image file already exists")
-                                        bCopyNew = True
+                                        bCopyFailed = True
                                     End Try
                                 Else
                                     Try
                                         File.Move(fiImage.FullName, sImagePathS & "\" & sFileName)
                                     Catch ex As Exception
                                         WriteLogEntry(sFileName & " image file already exists")
-                                        bCopyNew = True
+                                        bCopyFailed = True
                                     End Try
                                 End If
 
                                 'Annotations
-                                If chkConvertAnnotations.Checked AndAlso Not bCopyNew Then
+                                If chkConvertAnnotations.Checked AndAlso Not bCopyFailed Then
 
                                     Try
                                         ' Annotations are written against the destination file. A

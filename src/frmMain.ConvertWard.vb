@@ -15,7 +15,7 @@ Partial Public Class frmMain
         Dim cmdSqlAnn As New OleDbCommand
         Dim cmdDest As New OleDbCommand
         Dim ax As New AXAnnotations
-        Dim fileNotFound As Boolean
+        Dim bCopyFailed As Boolean
         Dim resource_path As String
         Dim relative_path As String
         Dim sDocNumber, sValue, sValue2 As String
@@ -233,7 +233,7 @@ Partial Public Class frmMain
                 iPageNum = Val(myImagesReader.Item("pagenum") & "")
                 sPageNum = iPageNum.ToString.PadLeft(4, "0"c)
                 iObjID = Val(myImagesReader.Item("objectid") & "")
-                fileNotFound = False
+                bCopyFailed = False
 
                 ' Source images are bucketed 1024 objects per folder. For example, objectid 5000
                 ' gives Int(5000 / 1024) = 4, so the file is looked for under ...\0\4.
@@ -280,15 +280,15 @@ Partial Public Class frmMain
                                             IO.File.Copy(oFile.FullName, sTmpHold & "\" & sImageName, True)
                                         Catch ex As Exception
                                             WriteLogEntry("Overwriting file " & sImageName)
-                                            fileNotFound = True
+                                            bCopyFailed = True
                                         End Try
                                     Else
-                                        'file is not there, so only a failed copy sets filenotfound
+                                        'file is not there, so only a failed copy sets bCopyFailed
                                         Try
                                             IO.File.Copy(oFile.FullName, sTmpHold & "\" & sImageName, True)
                                         Catch ex As Exception
                                             WriteLogEntry(sImageName & " image file could not be copied")
-                                            fileNotFound = True
+                                            bCopyFailed = True
                                         End Try
                                     End If
 
@@ -297,21 +297,21 @@ Partial Public Class frmMain
                                         IO.File.Copy(oFile.FullName, sTmpHold & "\" & sImageName)
                                     Catch ex As Exception
                                         WriteLogEntry(sImageName & " image file already exists")
-                                        fileNotFound = True
+                                        bCopyFailed = True
                                     End Try
                                 Else
                                     Try
                                         IO.File.Move(oFile.FullName, sTmpHold & "\" & sImageName)
                                     Catch ex As Exception
                                         WriteLogEntry(sImageName & " image file already exists")
-                                        fileNotFound = True
+                                        bCopyFailed = True
                                     End Try
                                 End If
 
 
                                 ' Skipped when the copy or move above failed, so a file already
                                 ' at the target is not annotated again.
-                                If chkConvertAnnotations.Checked AndAlso Not fileNotFound Then
+                                If chkConvertAnnotations.Checked AndAlso Not bCopyFailed Then
                                     Try
                                         ax.AddAnnotations(iObjID, sTmpHold & "\" & sImageName, True)
                                     Catch ex As Exception
