@@ -104,8 +104,6 @@ Partial Public Class frmMain
         Dim sSQL As String
 
         Dim sSchema As String = txtSchema.Text
-        Dim sSrvSQL As String = txtSrcSql.Text
-        Dim sSrvDB As String = txtSrcDatabase.Text
 
         ' The dot is added only when a schema is given, so an empty schema queries an unqualified
         ' ae_apps.
@@ -183,9 +181,6 @@ Partial Public Class frmMain
         Dim oCmd As New OleDbCommand
         Dim oRS As OleDbDataReader
 
-        Dim sDestSql As String = txtDestSql.Text
-        Dim sDestDB As String = txtDestDatabase.Text
-
         ' If Open fails here, the exception goes to the caller, unlike LoadApplications, which
         ' catches it.
         oCon.ConnectionString = GetConStr()
@@ -216,9 +211,6 @@ Partial Public Class frmMain
 
         Dim sSchema As String = txtSchema.Text
         If Not String.IsNullOrEmpty(sSchema) Then sSchema = sSchema & "."
-
-        Dim sSrvSQL As String = txtSrcSql.Text
-        Dim sSrvDB As String = txtSrcDatabase.Text
 
         oCon.ConnectionString = GetSrcConStr()
         oCon.Open()
@@ -255,9 +247,6 @@ Partial Public Class frmMain
 
         Dim sSchema As String = txtSchema.Text
         If Not String.IsNullOrEmpty(sSchema) Then sSchema = sSchema & "."
-
-        Dim sSrvSQL As String = txtSrcSql.Text
-        Dim sSrvDB As String = txtSrcDatabase.Text
 
         oCon.ConnectionString = GetSrcConStr()
         oCon.Open()

@@ -265,21 +265,14 @@ Partial Public Class frmMain
     End Function
 
     Public Sub Convert()
-        Dim ConSQL As New OleDbConnection
-        Dim ConIMG As New OleDbConnection
-        Dim srcConStr, srcData, srcImages, srcLog, srcSql, destsql, destData, srcSchema As String
+        Dim ConSrc As New OleDbConnection
+        Dim ConDest As New OleDbConnection
+        Dim srcLog As String
 
-        'Load the folders
-        srcSql = txtSrcSql.Text
-        srcData = txtSrcDatabase.Text
-        srcImages = txtSrcDataFolder.Text
-        destsql = txtDestSql.Text
-        destData = txtDestDatabase.Text
+        'Load the log folder
         srcLog = txtLog.Text
 
-        ' These paths get a trailing backslash so that file names can be appended directly.
-        If Not srcData.EndsWith("\") Then srcData = srcData & "\"
-        If Not srcImages.EndsWith("\") Then srcImages = srcImages & "\"
+        ' The log path gets a trailing backslash so that the file name can be appended directly.
         If Not srcLog.EndsWith("\") Then srcLog = srcLog & "\"
 
         Me.Cursor = Cursors.WaitCursor
@@ -295,64 +288,64 @@ Partial Public Class frmMain
             WriteLogEntry("Begin conversion [" & Now.ToShortDateString & " " & Now.ToLongTimeString & "]")
 
             'Open the connections
-            ConSQL.ConnectionString = GetSrcConStr()
-            ConSQL.Open()
+            ConSrc.ConnectionString = GetSrcConStr()
+            ConSrc.Open()
 
-            ConIMG.ConnectionString = GetConStr()
-            ConIMG.Open()
+            ConDest.ConnectionString = GetConStr()
+            ConDest.Open()
 
             'check the application dropdown to see what we're converting
             If cboApplication.Text = "PLATS" Then
                 WriteLogEntry("Converting images and data for Plats...")
-                ConvertPlats(ConSQL, ConIMG)
+                ConvertPlats(ConSrc, ConDest)
             End If
             If cboApplication.Text = "CRN_REC" Then
                 WriteLogEntry("Converting images and data for Corner Records...")
-                ConvertCornerRec(ConSQL, ConIMG)
+                ConvertCornerRec(ConSrc, ConDest)
             End If
             If cboApplication.Text = "TRACT" Then
                 WriteLogEntry("Converting images and data for Tracts...")
-                ConvertTract(ConSQL, ConIMG)
+                ConvertTract(ConSrc, ConDest)
             End If
             If cboApplication.Text = "REAL" Then
                 WriteLogEntry("Converting images and data for Real Estate...")
-                ConvertReal(ConSQL, ConIMG)
+                ConvertReal(ConSrc, ConDest)
             End If
             If cboApplication.Text = "REAL_ARCHIVE" Then
                 WriteLogEntry("Converting images and data for Real Estate Archives...")
-                ConvertRealArchive(ConSQL, ConIMG)
+                ConvertRealArchive(ConSrc, ConDest)
             End If
             If cboApplication.Text = "REAL_ARCHIVE2" Then
                 WriteLogEntry("Converting images and data for additional Real Estate Archives...")
                 ' REAL_ARCHIVE2 uses the same routine as REAL_ARCHIVE; only the log text differs.
-                ConvertRealArchive(ConSQL, ConIMG)
+                ConvertRealArchive(ConSrc, ConDest)
             End If
             If cboApplication.Text = "MISC" Then
                 WriteLogEntry("Converting images and data for Misc...")
-                ConvertMisc(ConSQL, ConIMG)
+                ConvertMisc(ConSrc, ConDest)
             End If
             If cboApplication.Text = "UCC" Then
                 WriteLogEntry("Converting images and data for UCC...")
-                ConvertUCC(ConSQL, ConIMG)
+                ConvertUCC(ConSrc, ConDest)
             End If
             If cboApplication.Text = "WARD_COUNTY" Then
                 WriteLogEntry("Converting images and data for Ward County...")
-                ConvertWard(ConSQL, ConIMG)
+                ConvertWard(ConSrc, ConDest)
             End If
             If cboApplication.Text = "GRANTOR-GRANTEE" Then
                 WriteLogEntry("Converting images and data for Grantor-Grantee...")
-                ConvertGrantorGrantee(ConSQL, ConIMG)
+                ConvertGrantorGrantee(ConSrc, ConDest)
             End If
 
             If cboApplication.Text = "REC01_RE2" Or cboApplication.Text = "REC01_RE3" Then
                 WriteLogEntry("Converting images and data...")
-                ConvertLOW(ConSQL, ConIMG)
+                ConvertLOW(ConSrc, ConDest)
             End If
 
             ' ConvertFidlar is the conversion of the FIDLAR application.
             If cboApplication.Text = "FIDLAR" Then
                 WriteLogEntry("Converting FIDLAR images and data...")
-                ConvertFidlar(ConSQL, ConIMG)
+                ConvertFidlar(ConSrc, ConDest)
             End If
 
             'check the checkbox for converting generic images IE no data records
@@ -360,7 +353,7 @@ Partial Public Class frmMain
                 WriteLogEntry("Converting Images...")
                 ' Images without data records are converted using the destination connection as both
                 ' source and target.
-                ConvertFidlar(ConIMG, ConIMG)
+                ConvertFidlar(ConDest, ConDest)
             End If
 
             ' When mWarning is set, the end entry is skipped and no completion message is shown.
@@ -378,9 +371,9 @@ Partial Public Class frmMain
             Me.Cursor = Cursors.Default
             SetFormState(True)
 
-            ConSQL.Close()
-            ConIMG.Close()
-            ConIMG.Dispose()
+            ConSrc.Close()
+            ConDest.Close()
+            ConDest.Dispose()
         End Try
     End Sub
 
