@@ -10,9 +10,9 @@ Partial Public Class frmMain
     ''' </summary>
     Public Sub ConvertWard(ByVal conSrc As OleDbConnection, ByVal condest As OleDbConnection)
 
-        Dim cmdSql1 As New OleDbCommand
-        Dim cmdSQLDt As New OleDbCommand
-        Dim cmdSqlAnn As New OleDbCommand
+        Dim cmdDocs As New OleDbCommand
+        Dim cmdPaths As New OleDbCommand
+        Dim cmdPages As New OleDbCommand
         Dim cmdDest As New OleDbCommand
         Dim ax As New AXAnnotations
         Dim bCopyFailed As Boolean
@@ -20,28 +20,28 @@ Partial Public Class frmMain
         Dim relative_path As String
         Dim sDocNumber, sValue, sValue2 As String
         Dim iDeptNum, iNumPages As Integer
-        Dim iLocatorID, iDocID As Integer
+        Dim iInstrumentID, iDocID As Integer
         Dim iSrcDocID As Integer
-        Dim doctypeDT As DataTable
-        Dim iPathId As Integer
-        Dim iAnnPath As Integer
-        Dim iImageNum, iObjID As Int32
-        Dim iExists As Integer
+        Dim dtInstruments As DataTable
+        Dim iAnnPathID As Integer
+        Dim iImagePathID As Integer
+        Dim iImageID, iObjID As Int32
+        Dim iDeptInstID As Integer
         Dim myDataReader As OleDbDataReader
         Dim myImagesReader As OleDbDataReader
         Dim sSql As String
         Dim sImageName As String
         Dim dInstrDate As Date
         Dim sDeptName As String
-        Dim sAePath As String
-        Dim sTmp As String
+        Dim sAnnPath As String
+        Dim sDocNum As String
         Dim sImagePath As String
-        Dim sOldDocNumber As String
+        Dim sBook As String
         Dim sInstrDate As String
-        Dim sMirrorDest As String
+        Dim sSrcImagePath As String
         Dim iNewDocID As Integer
-        Dim sOldDocID As String
-        Dim sTmpHold As String
+        Dim sPage As String
+        Dim sDestFolder As String
 
         sDocNumber = String.Empty
         sValue = String.Empty
@@ -50,28 +50,28 @@ Partial Public Class frmMain
         ' txtSrcImages picks the ae_paths row holding the source image files; it defaults to 1.
         ' Non-numeric text gives Val = 0.
         If txtSrcImages.Text <> "" Then
-            iAnnPath = Val(txtSrcImages.Text & "")
+            iImagePathID = Val(txtSrcImages.Text & "")
         Else
-            iAnnPath = 1
+            iImagePathID = 1
         End If
 
 
         If txtAnnPath.Text <> "" Then
-            iPathId = Val(txtAnnPath.Text & "")
+            iAnnPathID = Val(txtAnnPath.Text & "")
         Else
-            iPathId = 2
+            iAnnPathID = 2
         End If
 
         sDocNumber = txtDocNumber.Text & ""
-        cmdSql1.Connection = conSrc
-        cmdSQLDt.Connection = conSrc
-        cmdSqlAnn.Connection = conSrc
+        cmdDocs.Connection = conSrc
+        cmdPaths.Connection = conSrc
+        cmdPages.Connection = conSrc
         cmdDest.Connection = condest
 
         Dim sInstrument As String = cboInstruments.Text
-        doctypeDT = GetInstruments(condest)
+        dtInstruments = GetInstruments(condest)
 
-        Dim sIntrument As String
+        Dim sFileNumber As String
         Dim sImageFolderName As String
 
         ' Falls back to 1/1/1908 when the entered date does not parse. Every document in the run
@@ -97,23 +97,23 @@ Partial Public Class frmMain
 
         sSql = "SELECT * FROM xtender." & sDTname
 
-        cmdSql1.CommandText = sSql
-        myDataReader = cmdSql1.ExecuteReader
+        cmdDocs.CommandText = sSql
+        myDataReader = cmdDocs.ExecuteReader
         While myDataReader.Read
 
             iSrcDocID = Val(myDataReader.Item("docid") & "")
 
-            sTmp = sDocNumber & ""
+            sDocNum = sDocNumber & ""
             ' The DocNumber template takes trimmed source fields. For example, template
             ' "[field1]-[field2]" with field1 "12 " and field2 "345" gives "12-345".
-            sTmp = sTmp.Replace("[field1]", Trim(myDataReader.Item("field1") & ""))
-            sTmp = sTmp.Replace("[field2]", Trim(myDataReader.Item("field2") & ""))
+            sDocNum = sDocNum.Replace("[field1]", Trim(myDataReader.Item("field1") & ""))
+            sDocNum = sDocNum.Replace("[field2]", Trim(myDataReader.Item("field2") & ""))
 
 
-            sIntrument = ""
+            sFileNumber = ""
 
-            sOldDocNumber = myDataReader.Item("field1") & ""
-            sOldDocID = myDataReader.Item("field2") & ""
+            sBook = myDataReader.Item("field1") & ""
+            sPage = myDataReader.Item("field2") & ""
 
             ' With no department chosen, documents and DeptInstruments rows are stored with
             ' department 0.
@@ -128,14 +128,14 @@ Partial Public Class frmMain
             ' DocNumber is cut to 20 characters before the lookup. Source documents whose numbers
             ' agree in their first 20 characters therefore resolve to the same destination
             ' document.
-            If sTmp.Length > 20 Then
-                WriteLogEntry("Truncating DocNumber for doc " & sTmp)
-                sTmp = sTmp.Substring(0, 20)
+            If sDocNum.Length > 20 Then
+                WriteLogEntry("Truncating DocNumber for doc " & sDocNum)
+                sDocNum = sDocNum.Substring(0, 20)
             End If
 
-            UpdateStatus("Converting data for doc " & sTmp, False)
+            UpdateStatus("Converting data for doc " & sDocNum, False)
 
-            iDocID = GetDocID(condest, sTmp)
+            iDocID = GetDocID(condest, sDocNum)
 
             iNewDocID = iDocID
 
@@ -143,17 +143,17 @@ Partial Public Class frmMain
 
 
                 sSql = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, CreateDateTime)" _
-                        & " VALUES ('" & SqlSafe(sTmp) & "', " & iDeptNum & ", " & iNumPages & ", '" & sInstrDate & "', '" & sIntrument & "', '" & Date.Now.ToShortDateString & " " & Date.Now.ToShortTimeString & "')"
+                        & " VALUES ('" & SqlSafe(sDocNum) & "', " & iDeptNum & ", " & iNumPages & ", '" & sInstrDate & "', '" & sFileNumber & "', '" & Date.Now.ToShortDateString & " " & Date.Now.ToShortTimeString & "')"
                 cmdDest.CommandText = sSql
                 cmdDest.ExecuteNonQuery()
 
                 ' The insert does not return the new key, so the document is read back by its
                 ' number.
-                iNewDocID = GetDocID(condest, sTmp)
+                iNewDocID = GetDocID(condest, sDocNum)
 
                 'Get Instrument ID.. ADD IF NOT THERE
-                iLocatorID = GetInstrumentID(doctypeDT, sInstrument)
-                If iLocatorID = 0 Then
+                iInstrumentID = GetInstrumentID(dtInstruments, sInstrument)
+                If iInstrumentID = 0 Then
 
                     sSql = "INSERT INTO Instruments ([Name], [IsDocumentType], [Active], [CanRelease])" _
                             & " Values ('" & SqlSafe(sInstrument) & "', " & 1 & ", " & 1 & ", " & 0 & ")"
@@ -161,9 +161,9 @@ Partial Public Class frmMain
                     cmdDest.ExecuteNonQuery()
                     ' Reloading the table lets later documents with the same instrument find it
                     ' instead of inserting it again.
-                    doctypeDT.Clear()
-                    doctypeDT = GetInstruments(condest)
-                    iLocatorID = GetInstrumentID(doctypeDT, sInstrument)
+                    dtInstruments.Clear()
+                    dtInstruments = GetInstruments(condest)
+                    iInstrumentID = GetInstrumentID(dtInstruments, sInstrument)
                 End If
 
 
@@ -174,33 +174,33 @@ Partial Public Class frmMain
 
                 'Add Instrument to DocInstruments
                 sSql = "INSERT INTO DocInstruments ([DocID], [InstrumentID], [Book], [Page], [IsPrimary])" _
-                        & " VALUES (" & iNewDocID & ", " & iLocatorID & ", '" & SqlSafe(sOldDocNumber) & "', '" & SqlSafe(sOldDocID) & "', " & 1 & ")"
+                        & " VALUES (" & iNewDocID & ", " & iInstrumentID & ", '" & SqlSafe(sBook) & "', '" & SqlSafe(sPage) & "', " & 1 & ")"
                 cmdDest.CommandText = sSql
                 cmdDest.ExecuteNonQuery()
 
 
                 'Add to DeptInstruments
-                sSql = "SELECT DeptInstrumentID FROM DeptInstruments WHERE DeptID = " & iDeptNum & " AND  InstrumentID = " & iLocatorID
+                sSql = "SELECT DeptInstrumentID FROM DeptInstruments WHERE DeptID = " & iDeptNum & " AND  InstrumentID = " & iInstrumentID
 
                 cmdDest.CommandText = sSql
                 ' ExecuteScalar returns Nothing when no row matches, which converts to 0 here and
                 ' triggers the insert.
-                iExists = cmdDest.ExecuteScalar
-                If iExists = 0 Then
-                    sSql = "INSERT INTO DeptInstruments (DeptID, InstrumentID) VALUES (" & iDeptNum & ", " & iLocatorID & ")"
+                iDeptInstID = cmdDest.ExecuteScalar
+                If iDeptInstID = 0 Then
+                    sSql = "INSERT INTO DeptInstruments (DeptID, InstrumentID) VALUES (" & iDeptNum & ", " & iInstrumentID & ")"
                     cmdDest.CommandText = sSql
                     cmdDest.ExecuteNonQuery()
                 End If
 
             Else
-                WriteLogEntry("Document record exists for doc " & sTmp)
+                WriteLogEntry("Document record exists for doc " & sDocNum)
             End If
 
             'Add images
             sSql = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " & iSrcDocID & " ORDER BY ObjectID"
 
-            cmdSqlAnn.CommandText = sSql
-            myImagesReader = cmdSqlAnn.ExecuteReader
+            cmdPages.CommandText = sSql
+            myImagesReader = cmdPages.ExecuteReader
 
             sSql = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
             cmdDest.CommandText = sSql
@@ -211,14 +211,14 @@ Partial Public Class frmMain
             ' existing document this may differ from the combo box choice.
             sDeptName = GetDeptName(condest, iNewDocID)
 
-            sSql = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iAnnPath
-            cmdSQLDt.CommandText = sSql
+            sSql = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iImagePathID
+            cmdPaths.CommandText = sSql
             ' Source images live under <ae_paths path>\<folder name>\0, with a numbered subfolder
             ' per 1024 objects.
-            sMirrorDest = cmdSQLDt.ExecuteScalar & "\" & sImageFolderName & "\0"
-            sSql = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iPathId
-            cmdSQLDt.CommandText = sSql
-            sAePath = cmdSQLDt.ExecuteScalar & "\0"
+            sSrcImagePath = cmdPaths.ExecuteScalar & "\" & sImageFolderName & "\0"
+            sSql = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iAnnPathID
+            cmdPaths.CommandText = sSql
+            sAnnPath = cmdPaths.ExecuteScalar & "\0"
             dInstrDate = DateValue(sInstrDate) & ""
             ' Builds the dated folder, for example "Recorder\2009\Mar\05". The month abbreviation
             ' follows the current culture.
@@ -237,11 +237,11 @@ Partial Public Class frmMain
 
                 ' Source images are bucketed 1024 objects per folder. For example, objectid 5000
                 ' gives Int(5000 / 1024) = 4, so the file is looked for under ...\0\4.
-                sImagePath = sMirrorDest & "\" & Int(iObjID / 1024)
+                sImagePath = sSrcImagePath & "\" & Int(iObjID / 1024)
 
-                sImageName = sTmp & "-" & iPageNum.ToString.PadLeft(4, "0"c) & ".tif"
+                sImageName = sDocNum & "-" & iPageNum.ToString.PadLeft(4, "0"c) & ".tif"
 
-                UpdateStatus("Converting images for doc " & sTmp, False)
+                UpdateStatus("Converting images for doc " & sDocNum, False)
 
 
                 If IO.Directory.Exists(sImagePath) Then
@@ -260,12 +260,12 @@ Partial Public Class frmMain
                         If Val(sImageName) = myImagesReader.Item("objectid") Then
 
                             sImageName = sImageName.Substring(0, sImageName.LastIndexOf("."))
-                            sImageName = sTmp & "-" & iPageNum.ToString.PadLeft(4, "0"c) & ".tif"
+                            sImageName = sDocNum & "-" & iPageNum.ToString.PadLeft(4, "0"c) & ".tif"
 
-                            sTmpHold = resource_path & relative_path
+                            sDestFolder = resource_path & relative_path
 
-                            If Not IO.Directory.Exists(sTmpHold) Then
-                                IO.Directory.CreateDirectory(sTmpHold)
+                            If Not IO.Directory.Exists(sDestFolder) Then
+                                IO.Directory.CreateDirectory(sDestFolder)
                             End If
 
                             'Copy file to dest folder
@@ -275,9 +275,9 @@ Partial Public Class frmMain
                                 ' file away.
                                 If radCopy.Checked Then
 
-                                    If IO.File.Exists(sTmpHold & "\" & sImageName) Then
+                                    If IO.File.Exists(sDestFolder & "\" & sImageName) Then
                                         Try
-                                            IO.File.Copy(oFile.FullName, sTmpHold & "\" & sImageName, True)
+                                            IO.File.Copy(oFile.FullName, sDestFolder & "\" & sImageName, True)
                                         Catch ex As Exception
                                             WriteLogEntry("Overwriting file " & sImageName)
                                             bCopyFailed = True
@@ -285,7 +285,7 @@ Partial Public Class frmMain
                                     Else
                                         'file is not there, so only a failed copy sets bCopyFailed
                                         Try
-                                            IO.File.Copy(oFile.FullName, sTmpHold & "\" & sImageName, True)
+                                            IO.File.Copy(oFile.FullName, sDestFolder & "\" & sImageName, True)
                                         Catch ex As Exception
                                             WriteLogEntry(sImageName & " image file could not be copied")
                                             bCopyFailed = True
@@ -294,14 +294,14 @@ Partial Public Class frmMain
 
                                 ElseIf radCopySkip.Checked Then
                                     Try
-                                        IO.File.Copy(oFile.FullName, sTmpHold & "\" & sImageName)
+                                        IO.File.Copy(oFile.FullName, sDestFolder & "\" & sImageName)
                                     Catch ex As Exception
                                         WriteLogEntry(sImageName & " image file already exists")
                                         bCopyFailed = True
                                     End Try
                                 Else
                                     Try
-                                        IO.File.Move(oFile.FullName, sTmpHold & "\" & sImageName)
+                                        IO.File.Move(oFile.FullName, sDestFolder & "\" & sImageName)
                                     Catch ex As Exception
                                         WriteLogEntry(sImageName & " image file already exists")
                                         bCopyFailed = True
@@ -313,14 +313,14 @@ Partial Public Class frmMain
                                 ' at the target is not annotated again.
                                 If chkConvertAnnotations.Checked AndAlso Not bCopyFailed Then
                                     Try
-                                        ax.AddAnnotations(iObjID, sTmpHold & "\" & sImageName, True)
+                                        ax.AddAnnotations(iObjID, sDestFolder & "\" & sImageName, True)
                                     Catch ex As Exception
-                                        WriteLogEntry(sTmp & "> " & "Error converting annotations: " & oFile.FullName)
+                                        WriteLogEntry(sDocNum & "> " & "Error converting annotations: " & oFile.FullName)
                                     End Try
                                 End If
 
                             Else
-                                WriteLogEntry(sTmp & "> " & "File not found: " & oFile.FullName)
+                                WriteLogEntry(sDocNum & "> " & "File not found: " & oFile.FullName)
                                 Exit For
                             End If
 
@@ -330,16 +330,16 @@ Partial Public Class frmMain
                             ' Restores the computed page name after a non-matching file overwrote
                             ' it. This way the Images row below still gets the expected name when
                             ' no file matches.
-                            sImageName = sTmp & "-" & iPageNum.ToString.PadLeft(4, "0"c) & ".tif"
+                            sImageName = sDocNum & "-" & iPageNum.ToString.PadLeft(4, "0"c) & ".tif"
                         End If
                     Next
                 Else
-                    WriteLogEntry("File not found for doc " & sTmp)
+                    WriteLogEntry("File not found for doc " & sDocNum)
                 End If
 
                 'Add to Images
-                iImageNum = GetImageID(condest, iNewDocID, sImageName)
-                If iImageNum = 0 Then
+                iImageID = GetImageID(condest, iNewDocID, sImageName)
+                If iImageID = 0 Then
                     sSql = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) VALUES (" & iNewDocID & ", '" & SqlSafe(relative_path) & "', '" & SqlSafe(sImageName) & "', " & iPageNum & ")"
                     cmdDest.CommandText = sSql
                     cmdDest.ExecuteNonQuery()
@@ -355,9 +355,9 @@ Partial Public Class frmMain
         End While
 
         myDataReader.Close()
-        cmdSql1.Dispose()
-        cmdSQLDt.Dispose()
-        cmdSqlAnn.Dispose()
+        cmdDocs.Dispose()
+        cmdPaths.Dispose()
+        cmdPages.Dispose()
         cmdDest.Dispose()
     End Sub
 

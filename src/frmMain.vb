@@ -1,6 +1,3 @@
-Imports ZaltaLix.StoredProcedures
-Imports ZaltaLix.Helper
-
 Imports System.Data.SqlClient
 
 Imports System.Deployment
