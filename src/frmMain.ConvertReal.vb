@@ -15,7 +15,7 @@ Partial Public Class frmMain
         Dim bCopyFailed As Boolean
         Dim rs, rs1 As OleDbDataReader
         Dim dtRecDate As Date
-        Dim PathID, DeptID, DeptInstrumentID, objID, DocID, SrcdocumentID, ImageID, origID, fPathID, InstrumentID, intPageNum, nPAges As Integer
+        Dim AnnPathID, DeptID, DeptInstrumentID, SrcDocID, DocID, DestDocID, ImageID, ObjID, ImagePathID, InstrumentID, intPageNum, nPAges As Integer
         Dim sAnnotationPath, Page, book, sPin, sDep, sImgPath, sDocNum As String
         Dim sPrevID As String = String.Empty
         Page = String.Empty
@@ -23,16 +23,16 @@ Partial Public Class frmMain
 
         If txtSrcImages.Text <> "" Then
             ' An empty box falls back to path ID 1. Non-numeric text gives 0 from Val.
-            fPathID = Val(txtSrcImages.Text & "")
+            ImagePathID = Val(txtSrcImages.Text & "")
         Else
-            fPathID = 1
+            ImagePathID = 1
         End If
 
         If txtAnnPath.Text <> "" Then
             ' An empty box falls back to path ID 2.
-            PathID = Val(txtAnnPath.Text & "")
+            AnnPathID = Val(txtAnnPath.Text & "")
         Else
-            PathID = 2
+            AnnPathID = 2
         End If
 
         sPrevID = txtDocNumber.Text & ""
@@ -42,17 +42,17 @@ Partial Public Class frmMain
         Cmd2.Connection = conSrc    'Connect to paths table in old db to find the image and annotation folders
         CmdAE.Connection = condest
 
-        Dim sFileNumber, strDropBox As String
+        Dim sFileNumber, sImageFolderName As String
         Dim thisInstrType As String = cboInstruments.Text
-        Dim deptInst As DataTable = GetInstruments(condest)
+        Dim dtInstruments As DataTable = GetInstruments(condest)
 
         'set doc path info
-        strDropBox = txtImageFolderName.Text & ""
+        sImageFolderName = txtImageFolderName.Text & ""
         ' An empty folder name defaults to "REAL".
-        If String.IsNullOrEmpty(strDropBox) Then
-            strDropBox = "REAL"
+        If String.IsNullOrEmpty(sImageFolderName) Then
+            sImageFolderName = "REAL"
         Else
-            strDropBox = txtImageFolderName.Text
+            sImageFolderName = txtImageFolderName.Text
         End If
 
         Dim sImageName, dstPath, sPageNum As String
@@ -62,7 +62,7 @@ Partial Public Class frmMain
 
         Do While rs.Read   'Move through all docs in doc table to insert into documents table in new db
 
-            objID = Val(rs.Item("docid") & "")
+            SrcDocID = Val(rs.Item("docid") & "")
             sDocNum = Trim(CStr(rs.Item("field1") & ""))
             Dim sIndexDate As String = CStr(rs.Item("field2") & "")
             Dim sRelativeImagePath, sPath, srcPath As String
@@ -107,7 +107,7 @@ Partial Public Class frmMain
             DocID = GetDocID(condest, sDocNum)
             ' For an existing document its current ID is reused, so new images attach to it. The
             ' instrument, event log and link inserts are skipped.
-            SrcdocumentID = DocID
+            DestDocID = DocID
             If DocID = 0 Then
                 sSqlraw = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, CreateDateTime) VALUES ('" &
                     SqlSafe(sDocNum) & "', " &
@@ -120,9 +120,9 @@ Partial Public Class frmMain
                 CmdAE.ExecuteNonQuery()
 
                 ' The insert returns no key, so the new ID is read back by DocNumber.
-                SrcdocumentID = GetDocID(condest, sDocNum) 'this is re-used as the dest db docID
+                DestDocID = GetDocID(condest, sDocNum)
 
-                InstrumentID = GetInstrumentID(deptInst, thisInstrType)
+                InstrumentID = GetInstrumentID(dtInstruments, thisInstrType)
                 If InstrumentID = 0 Then
                     sSqlraw = "INSERT INTO Instruments ([Name], [IsDocumentType], [Active], [CanRelease]) Values ('" &
                         SqlSafe(thisInstrType) & "', " &
@@ -132,9 +132,9 @@ Partial Public Class frmMain
                     CmdAE.CommandText = sSqlraw
                     CmdAE.ExecuteNonQuery()
                     ' Reload the instrument table so the ID of the row just inserted can be found.
-                    deptInst.Clear()
-                    deptInst = GetInstruments(condest)
-                    InstrumentID = GetInstrumentID(deptInst, thisInstrType)
+                    dtInstruments.Clear()
+                    dtInstruments = GetInstruments(condest)
+                    InstrumentID = GetInstrumentID(dtInstruments, thisInstrType)
                 End If
 
                 'Add event log entry for new document record
@@ -142,13 +142,13 @@ Partial Public Class frmMain
                     1 & ", '" &
                     Now.ToLongTimeString & " " & Now.ToShortDateString & "', 'Document was converted into Document Pro.', " &
                     2 & ", " &
-                    SrcdocumentID & ", '" &
+                    DestDocID & ", '" &
                     GetMachineName() & "')"
                 CmdAE.CommandText = sSqlraw
                 CmdAE.ExecuteNonQuery()
 
                 sSqlraw = "INSERT INTO DocInstruments ([DocID], [InstrumentID], [Book], [Page], [IsPrimary]) VALUES (" &
-                    SrcdocumentID & ", " &
+                    DestDocID & ", " &
                     InstrumentID & ", '" &
                     SqlSafe(book) & "', '" &
                     SqlSafe(Page) & "', " &
@@ -170,7 +170,7 @@ Partial Public Class frmMain
             End If
 
             'Get all files in cURRENT dOC FROM FILE DESCRIPTORS TABLE
-            sSqlraw = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " & objID & " ORDER BY ObjectID"
+            sSqlraw = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " & SrcDocID & " ORDER BY ObjectID"
             Cmd1.CommandText = sSqlraw
             rs1 = Cmd1.ExecuteReader
 
@@ -180,14 +180,14 @@ Partial Public Class frmMain
             sImgPath = CmdAE.ExecuteScalar & "\Images\"
             ' The department is looked up from the destination document, so images of an existing
             ' document follow that document's department.
-            sDep = GetDeptName(condest, SrcdocumentID)
+            sDep = GetDeptName(condest, DestDocID)
 
-            sSqlraw = "SELECT path FROM xtender.ae_paths WHERE pathid = " & fPathID
+            sSqlraw = "SELECT path FROM xtender.ae_paths WHERE pathid = " & ImagePathID
             Cmd2.CommandText = sSqlraw
-            ' The image root is the ae_paths entry, then the drop box folder, then "\0". The
+            ' The image root is the ae_paths entry, then the image folder name, then "\0". The
             ' per-object folder number is appended below.
-            srcPath = Cmd2.ExecuteScalar & "\" & strDropBox & "\0"
-            sSqlraw = "SELECT path FROM xtender.ae_paths WHERE pathid = " & PathID
+            srcPath = Cmd2.ExecuteScalar & "\" & sImageFolderName & "\0"
+            sSqlraw = "SELECT path FROM xtender.ae_paths WHERE pathid = " & AnnPathID
             Cmd2.CommandText = sSqlraw
             sAnnotationPath = Cmd2.ExecuteScalar & "\0"
 
@@ -200,13 +200,13 @@ Partial Public Class frmMain
                 intPageNum = Val(rs1.Item("pagenum") & "")
                 sPageNum = intPageNum.ToString.PadLeft(4, "0"c)
 
-                origID = Val(rs1.Item("objectid") & "")
+                ObjID = Val(rs1.Item("objectid") & "")
 
                 bCopyFailed = False
                 ' Source images sit in folders of 1024 objects each, named by objectid
                 ' integer-divided by 1024. For example, objectid 5000 gives 5000/1024 = 4.88,
                 ' which Int truncates to folder "4".
-                sPath = srcPath & "\" & Int(origID / 1024)
+                sPath = srcPath & "\" & Int(ObjID / 1024)
                 sImageName = sDocNum & "-" & intPageNum.ToString.PadLeft(4, "0"c) & ".tif"
 
                 'set copy status
@@ -268,7 +268,7 @@ Partial Public Class frmMain
                                     Try
                                         ' Annotations are applied to the copied target file, keyed
                                         ' by the source objectid.
-                                        ax.AddAnnotations(origID, dstPath & "\" & sImageName, True)
+                                        ax.AddAnnotations(ObjID, dstPath & "\" & sImageName, True)
                                     Catch ex As Exception
                                         WriteLogEntry(sDocNum & "> Error converting annotations: " & fi.FullName)
                                     End Try
@@ -291,10 +291,10 @@ Partial Public Class frmMain
 
                 ' The image row is written whether or not a file was found or copied. A rerun
                 ' skips only rows whose document and file name already exist.
-                ImageID = GetImageID(condest, SrcdocumentID, sImageName)
+                ImageID = GetImageID(condest, DestDocID, sImageName)
                 If ImageID = 0 Then
                     sSqlraw = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) VALUES (" &
-                        SrcdocumentID & ", '" &
+                        DestDocID & ", '" &
                         SqlSafe(sRelativeImagePath) & "', '" &
                         SqlSafe(sImageName) & "', " &
                         intPageNum & ")"
