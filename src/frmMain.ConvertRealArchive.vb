@@ -28,15 +28,15 @@ Partial Public Class frmMain
         Dim iDeptId As Integer
         Dim iDocId As Integer
         Dim iInstId As Integer
-        Dim lEnd As Integer
+        Dim lDeptInstId As Integer
         Dim lObjectId As Integer
         Dim lImageId As Integer
-        Dim lCnt As Integer
+        Dim lPages As Integer
         Dim sImagesSourcePath As String
         Dim sAnnotationsSourcePath As String
         Dim sImagePath As String
         Dim sDocNumber As String = String.Empty
-        Dim sOldFileName As String
+        Dim sDocNum As String
         Dim sBegin As String
         Dim sDestImagesPath As String
         Dim sImageSourcePath As String
@@ -47,8 +47,8 @@ Partial Public Class frmMain
         Dim sBookNum As String
         Dim sPageNum As String = String.Empty
         Dim sAppID As String = String.Empty
-        Dim sFileDate As String
-        Dim sBookVal As String
+        Dim sFileNumber As String
+        Dim sRecordDate As String
         If Not txtSrcImages.Text = "" Then
             iImagesSourcePath = Val(txtSrcImages.Text & "")
         Else
@@ -86,21 +86,21 @@ Partial Public Class frmMain
         kreader = kcmd.ExecuteReader
         Do While kreader.Read
             lObjectId = Val(kreader("docid") & "")
-            sOldFileName = Trim(kreader("field1") & String.Empty)
-            sBookVal = kreader("field2") & String.Empty
-            If Not String.IsNullOrEmpty(sBookVal) Then
-                If IsDate(sBookVal) AndAlso Year(DateValue(sBookVal)) > 1800 Then
-                    dDate = DateValue(sBookVal)
-                    sBookVal = dDate.ToShortDateString
+            sDocNum = Trim(kreader("field1") & String.Empty)
+            sRecordDate = kreader("field2") & String.Empty
+            If Not String.IsNullOrEmpty(sRecordDate) Then
+                If IsDate(sRecordDate) AndAlso Year(DateValue(sRecordDate)) > 1800 Then
+                    dDate = DateValue(sRecordDate)
+                    sRecordDate = dDate.ToShortDateString
                 Else
-                    WriteLogEntry(sOldFileName & "> invalid record date " & sBookVal & ". Defaulting to 1/1/1908.")
-                    sBookVal = DateValue("1/1/1908")
+                    WriteLogEntry(sDocNum & "> invalid record date " & sRecordDate & ". Defaulting to 1/1/1908.")
+                    sRecordDate = DateValue("1/1/1908")
                 End If
             Else
-                sBookVal = DateValue("1/1/1908")
+                sRecordDate = DateValue("1/1/1908")
             End If
 
-            sFileDate = ""
+            sFileNumber = ""
             sBookNum = kreader("field3") & ""
             sPageNum = kreader("field4") & ""
             If Not cboDepartments.Text = "" Then
@@ -108,25 +108,25 @@ Partial Public Class frmMain
             Else
                 iDeptId = 0
             End If
-            lCnt = Val(kreader("numobjects") & "")
-            If sOldFileName.Length > 20 Then
-                WriteLogEntry("Truncating DocNumber for doc " & sOldFileName)
-                sOldFileName = sOldFileName.Substring(0, 20)
+            lPages = Val(kreader("numobjects") & "")
+            If sDocNum.Length > 20 Then
+                WriteLogEntry("Truncating DocNumber for doc " & sDocNum)
+                sDocNum = sDocNum.Substring(0, 20)
             End If
-            UpdateStatus("Converting data for doc " & sOldFileName, False)
-            iDocId = GetDocID(condest, sOldFileName)
+            UpdateStatus("Converting data for doc " & sDocNum, False)
+            iDocId = GetDocID(condest, sDocNum)
 
 
             iOldDocId = iDocId
             If iDocId = 0 Then
                 sSQL = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, CreateDateTime) " & _
-                    "VALUES ('" & SqlSafe(sOldFileName) & "', " & iDeptId & ", " & lCnt & ", " & _
-                    "'" & sBookVal & "', " & _
-                    "'" & sFileDate & "', " & _
+                    "VALUES ('" & SqlSafe(sDocNum) & "', " & iDeptId & ", " & lPages & ", " & _
+                    "'" & sRecordDate & "', " & _
+                    "'" & sFileNumber & "', " & _
                     "'" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
                 kcmd4.CommandText = sSQL
                 kcmd4.ExecuteNonQuery()
-                iDocId = GetDocID(condest, sOldFileName)
+                iDocId = GetDocID(condest, sDocNum)
 
                 'need to create the instruments needed in the iStar
                 'and insert in the join table for the departments if they are not already there
@@ -153,9 +153,9 @@ Partial Public Class frmMain
                 sSQL = "SELECT DeptInstrumentID FROM DeptInstruments WHERE DeptID = " & iDeptId
                 sSQL = sSQL & " AND  InstrumentID = " & iInstId
                 kcmd4.CommandText = sSQL
-                lEnd = kcmd4.ExecuteScalar
+                lDeptInstId = kcmd4.ExecuteScalar
 
-                If lEnd = 0 Then
+                If lDeptInstId = 0 Then
                     sSQL = "INSERT INTO DeptInstruments (DeptID, InstrumentID) " & _
                         "VALUES (" & iDeptId & ", " & iInstId & ")"
                     kcmd4.CommandText = sSQL
@@ -188,7 +188,7 @@ Partial Public Class frmMain
             kcmd3.CommandText = sSQL
             sAnnotationsSourcePath = kcmd3.ExecuteScalar & "\" & "0"
 
-            dDate = CDate(DateValue(sBookVal) & "")
+            dDate = CDate(DateValue(sRecordDate) & "")
             sDestImagesPath = sDeptName & "\" & Format(dDate, "yyyy\\MMM\\dd")
 
             Do While kimages.Read
@@ -197,10 +197,10 @@ Partial Public Class frmMain
                 lObjectId = Val(kimages("objectid") & "")
                 bCopyFailed = False
                 sImageSourcePath = sImagesSourcePath & "\" & Int(lObjectId / 1024)
-                sImageName = sOldFileName & "-" & lPage.ToString.PadLeft(4, "0") & ".tif"
-                UpdateStatus("Converting images for doc " & sOldFileName, False)
+                sImageName = sDocNum & "-" & lPage.ToString.PadLeft(4, "0") & ".tif"
+                UpdateStatus("Converting images for doc " & sDocNum, False)
                 If Not Directory.Exists(sImageSourcePath) Then
-                    WriteLogEntry("File not found for doc " & sOldFileName)
+                    WriteLogEntry("File not found for doc " & sDocNum)
                 Else
                     Dim dirInfo As New DirectoryInfo(sImageSourcePath)
                     For Each srcFile As FileInfo In dirInfo.GetFiles("*.bin", SearchOption.TopDirectoryOnly)
@@ -208,7 +208,7 @@ Partial Public Class frmMain
                         If Val(sImageName) = kimages("objectid") Then
 
                             sImageName = sImageName.Substring(0, sImageName.LastIndexOf("."))
-                            sImageName = sOldFileName & "-" & lPage.ToString.PadLeft(4, "0") & ".tif"
+                            sImageName = sDocNum & "-" & lPage.ToString.PadLeft(4, "0") & ".tif"
 
                             sPath = sImagePath & sDestImagesPath
 
@@ -253,17 +253,17 @@ Partial Public Class frmMain
                                     Try
                                         objXtndr.AddAnnotations(lObjectId, sPath & "\" & sImageName, True)
                                     Catch ex As Exception
-                                        WriteLogEntry(sOldFileName & "> Error converting annotations: " & srcFile.FullName)
+                                        WriteLogEntry(sDocNum & "> Error converting annotations: " & srcFile.FullName)
                                     End Try
                                 End If
 
                                 Exit For 'no need to continue after you copy attachment
                             Else
-                                WriteLogEntry(sOldFileName & "> File not found: " & srcFile.FullName)
+                                WriteLogEntry(sDocNum & "> File not found: " & srcFile.FullName)
                                 Exit For
                             End If
                         End If
-                        sImageName = sOldFileName & "-" & lPage.ToString.PadLeft(4, "0") & ".tif"
+                        sImageName = sDocNum & "-" & lPage.ToString.PadLeft(4, "0") & ".tif"
                     Next
                 End If
 
