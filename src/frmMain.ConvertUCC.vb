@@ -12,11 +12,11 @@ Partial Public Class frmMain
     ''' Writes converted documents, data and RLIs to SQL database
     ''' </summary>
     Public Sub ConvertUCC(ByVal conSrc As OleDbConnection, ByVal condest As OleDbConnection)
-        ' The three commands built here all run on conSrc, the source archive, despite the insert
-        ' names. Only olecmd writes to condest.
-        Dim cmdinsert As OleDbCommand = New OleDbCommand
-        Dim cmdselect As OleDbCommand = New OleDbCommand
-        Dim cmdinsertimage As OleDbCommand = New OleDbCommand
+        ' The first three commands read the source archive on conSrc. Only olecmd writes to
+        ' condest.
+        Dim cmdDocs As OleDbCommand = New OleDbCommand
+        Dim cmdPages As OleDbCommand = New OleDbCommand
+        Dim cmdPaths As OleDbCommand = New OleDbCommand
         Dim olecmd As OleDbCommand = New OleDbCommand
         Dim axAnnot As New AXAnnotations
         Dim bCopyFailed As Boolean
@@ -55,10 +55,10 @@ Partial Public Class frmMain
         Dim sResourcePath As String
         Dim sPageNum As String
         Dim lInstrID As Integer
-        Dim sFullFile As String
+        Dim sRelFolder As String
         Dim sAnnVol As String
         Dim sSourceImagePath As String
-        Dim sAnnPath_Source As String
+        Dim sDeptName As String
         Dim sImageFolder As String
         Dim lNumPages As Integer
         Dim sImagePathS As String
@@ -80,9 +80,9 @@ Partial Public Class frmMain
         End If
 
         sDocNumberSource = txtDocNumber.Text & String.Empty
-        cmdinsert.Connection = conSrc
-        cmdselect.Connection = conSrc
-        cmdinsertimage.Connection = conSrc
+        cmdDocs.Connection = conSrc
+        cmdPages.Connection = conSrc
+        cmdPaths.Connection = conSrc
         olecmd.Connection = condest
 
         ' The same instrument name and department from the form apply to every document in this
@@ -103,10 +103,10 @@ Partial Public Class frmMain
         ' sDTname and sDLname must be set before this call. They are joined straight into the
         ' table name.
         sSQL = "SELECT * FROM xtender." & sDTname
-        cmdinsert.CommandText = sSQL
+        cmdDocs.CommandText = sSQL
         ' rdr stays open for the whole run, so the page reader and path lookups below run on
         ' conSrc while it is still reading.
-        rdr = cmdinsert.ExecuteReader
+        rdr = cmdDocs.ExecuteReader
         Do While rdr.Read
 
             lDocID_Source = Val(rdr("docid") & "")
@@ -207,26 +207,26 @@ Partial Public Class frmMain
 
             'Get the pages of this document
             sSQL = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " & lDocID_Source & " ORDER BY ObjectID"
-            cmdselect.CommandText = sSQL
+            cmdPages.CommandText = sSQL
 
-            rdrL = cmdselect.ExecuteReader
+            rdrL = cmdPages.ExecuteReader
 
             sSQL = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
             olecmd.CommandText = sSQL
             ' Gives the base of the destination folders, for example "<resource_path>\Images\".
             sResourcePath = olecmd.ExecuteScalar & "\Images\"
 
-            'Construct Annotation Path
-            sAnnPath_Source = GetDeptName(condest, lDocID)
+            'Get the department folder
+            sDeptName = GetDeptName(condest, lDocID)
 
             'Set image path to volume for this doc
             sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & lImagePathID
-            cmdinsertimage.CommandText = sSQL
-            sSourceImagePath = cmdinsertimage.ExecuteScalar & "\" & sImageFolder & "\0"
+            cmdPaths.CommandText = sSQL
+            sSourceImagePath = cmdPaths.ExecuteScalar & "\" & sImageFolder & "\0"
 
             sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & lAnnotationPathID
-            cmdinsertimage.CommandText = sSQL
-            sAnnVol = cmdinsertimage.ExecuteScalar & "\0"
+            cmdPaths.CommandText = sSQL
+            sAnnVol = cmdPaths.ExecuteScalar & "\0"
 
             ' The record date is parsed again from its short-date text, so this depends on the
             ' current culture reading back what ToShortDateString wrote.
@@ -234,7 +234,7 @@ Partial Public Class frmMain
             ' Gives the relative folder as department\year\month\day. In an English culture, a
             ' record date of 3/15/1995 gives "Dept\1995\Mar\15". The backslashes in the format
             ' string produce literal separators.
-            sFullFile = sAnnPath_Source & "\" & Format(dttmp, "yyyy\\MMM\\dd")
+            sRelFolder = sDeptName & "\" & Format(dttmp, "yyyy\\MMM\\dd")
 
             'Get Annotations
             Do While rdrL.Read
@@ -270,7 +270,7 @@ Partial Public Class frmMain
 
                             ' sImagePathS can be reused as the destination folder because dirInfo
                             ' has already captured the source folder.
-                            sImagePathS = sResourcePath & sFullFile
+                            sImagePathS = sResourcePath & sRelFolder
                             If Not Directory.Exists(sImagePathS) Then
                                 Directory.CreateDirectory(sImagePathS)
                             End If
@@ -347,7 +347,7 @@ Partial Public Class frmMain
                 lImageID = GetImageID(condest, lDocID, sFileName)
                 'Insert Image Into SQL DB
                 If lImageID = 0 Then
-                    sSQL = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) VALUES (" & lDocID & ", '" & SqlSafe(sFullFile) & "', '" & SqlSafe(sFileName) & "', " & lPageNum & ")"
+                    sSQL = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) VALUES (" & lDocID & ", '" & SqlSafe(sRelFolder) & "', '" & SqlSafe(sFileName) & "', " & lPageNum & ")"
                     olecmd.CommandText = sSQL
                     olecmd.ExecuteNonQuery()
                 Else
@@ -361,9 +361,9 @@ Partial Public Class frmMain
 
         rdr.Close()
 
-        cmdinsert.Dispose()
-        cmdselect.Dispose()
-        cmdinsertimage.Dispose()
+        cmdDocs.Dispose()
+        cmdPages.Dispose()
+        cmdPaths.Dispose()
         olecmd.Dispose()
 
     End Sub
