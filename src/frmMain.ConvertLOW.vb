@@ -20,7 +20,7 @@ Partial Public Class frmMain
         Dim strPage As String
         Dim strFileNo As String
 
-        Dim strCreateDate As String
+        Dim strRecordDate As String
         Dim dRecordDate As Date
         Dim iDeptID As Integer
         Dim iSrcDocID As Integer
@@ -31,20 +31,20 @@ Partial Public Class frmMain
         Dim iObjectID As Integer
         Dim iPageNum As Integer
         Dim iImageID As Integer
-        Dim sSrcRoot As String
-        Dim strImagePrefix As String
-        Dim sDestPath As String
+        Dim sAnnRoot As String
+        Dim strImageName As String
+        Dim sSrcImagePath As String
         Dim sImageRoot As String
         Dim sDestImageFolder As String
         Dim strRelativePath As String
         Dim sDeptFolder As String
         Dim strDocNumber As String
         Dim strFileNumber As String = String.Empty
-        Dim strStamp As String
+        Dim strSrcFolder As String
         Dim strFormattedPageNum As String
         Dim iCurrentDocID As Integer
         Dim iSrcPathID As Integer
-        Dim iDestPathID As Integer
+        Dim iAnnPathID As Integer
         Dim objAnnotations As New AXAnnotations
         Dim bCopyFailed As Boolean
 
@@ -60,11 +60,11 @@ Partial Public Class frmMain
             iSrcPathID = 1
         End If
 
-        ' Set the dest folder path id to 2 if this value is not entered
+        ' Set the annotation folder path id to 2 if this value is not entered
         If txtAnnPath.Text <> "" Then
-            iDestPathID = Val(txtAnnPath.Text & "")
+            iAnnPathID = Val(txtAnnPath.Text & "")
         Else
-            iDestPathID = 2
+            iAnnPathID = 2
         End If
 
         strDocNumber = txtDocNumber.Text & String.Empty
@@ -79,13 +79,13 @@ Partial Public Class frmMain
         dtInstruments = GetInstruments(condest)
 
         ' Get the image folder name
-        Dim strDestImageFolderName As String = txtImageFolderName.Text & String.Empty
+        Dim strImageFolderName As String = txtImageFolderName.Text & String.Empty
 
         ' An empty folder name falls back to the selected application name.
-        If String.IsNullOrEmpty(strDestImageFolderName) Then
-            strDestImageFolderName = cboApplication.Text
+        If String.IsNullOrEmpty(strImageFolderName) Then
+            strImageFolderName = cboApplication.Text
         Else
-            strDestImageFolderName = txtImageFolderName.Text
+            strImageFolderName = txtImageFolderName.Text
         End If
 
         ' Get the stuff from the Document, Objects, Image table
@@ -101,20 +101,20 @@ Partial Public Class frmMain
             iSrcDocID = Val(drDocuments("docid") & "")
             strFileNumber = Trim(drDocuments("field1") & String.Empty)
 
-            strCreateDate = drDocuments("field2") & String.Empty
-            If Not String.IsNullOrEmpty(strCreateDate) Then
+            strRecordDate = drDocuments("field2") & String.Empty
+            If Not String.IsNullOrEmpty(strRecordDate) Then
 
                 ' Dates that do not parse, or whose year is 1800 or earlier, fall back to 1/1/1908
                 ' and are logged. An empty date falls back silently.
-                If IsDate(strCreateDate) AndAlso Year(DateValue(strCreateDate)) > 1800 Then
-                    strCreateDate = DateValue(strCreateDate).ToShortDateString
+                If IsDate(strRecordDate) AndAlso Year(DateValue(strRecordDate)) > 1800 Then
+                    strRecordDate = DateValue(strRecordDate).ToShortDateString
                 Else
-                    WriteLogEntry(strFileNumber & "> invalid record date " & strCreateDate & ". Defaulting to 1/1/1908.")
-                    strCreateDate = DateValue("1/1/1908")
+                    WriteLogEntry(strFileNumber & "> invalid record date " & strRecordDate & ". Defaulting to 1/1/1908.")
+                    strRecordDate = DateValue("1/1/1908")
                 End If
 
             Else
-                strCreateDate = DateValue("1/1/1908")
+                strRecordDate = DateValue("1/1/1908")
             End If
 
             ' These are cleared for every record, so FileNumber, Book and Page are always written
@@ -150,7 +150,7 @@ Partial Public Class frmMain
             ' existing document still goes through the page loop below.
             If iDocID = 0 Then  ' 0 means not found.
                 ' Create the document record.
-                strSQL = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, CreateDateTime) VALUES (?, " & iDeptID & ", " & iObjectCount & ", '" & strCreateDate & "', '" & strFileNo & "', '" & Now().ToShortDateString & " " & Now.ToShortTimeString & "')"
+                strSQL = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, CreateDateTime) VALUES (?, " & iDeptID & ", " & iObjectCount & ", '" & strRecordDate & "', '" & strFileNo & "', '" & Now().ToShortDateString & " " & Now.ToShortTimeString & "')"
                 cmdInsert.CommandText = strSQL
                 ' OLE DB binds "?" placeholders by position, not by name, so parameters must be
                 ' added in placeholder order. They are cleared afterwards because cmdInsert is
@@ -229,14 +229,14 @@ Partial Public Class frmMain
 
             ' The folder is the path row, then the image folder name, then "\0". The object bucket
             ' is appended per page.
-            sDestPath = cmdGetPath.ExecuteScalar() & "\" & strDestImageFolderName & "\0"
+            sSrcImagePath = cmdGetPath.ExecuteScalar() & "\" & strImageFolderName & "\0"
 
-            strSQL = "SELECT path FROM dbo.ae_paths WHERE pathid = " & iDestPathID
+            strSQL = "SELECT path FROM dbo.ae_paths WHERE pathid = " & iAnnPathID
             cmdGetPath.CommandText = strSQL
 
-            sSrcRoot = cmdGetPath.ExecuteScalar() & "\0"
+            sAnnRoot = cmdGetPath.ExecuteScalar() & "\0"
 
-            dRecordDate = DateValue(strCreateDate) & ""
+            dRecordDate = DateValue(strRecordDate) & ""
 
             ' The backslashes are escaped in the format, so a record date of 5 March 2001 gives
             ' "Dept\2001\Mar\05", with the month abbreviation following the current culture.
@@ -251,31 +251,31 @@ Partial Public Class frmMain
                 bCopyFailed = False
 
                 ' Source files are bucketed 1024 objects per folder: object ID 3000 gives
-                ' Int(2.93) = 2, so its file is searched in sDestPath\2.
-                strStamp = sDestPath & "\" & Int(iObjectID / 1024)
+                ' Int(2.93) = 2, so its file is searched in sSrcImagePath\2.
+                strSrcFolder = sSrcImagePath & "\" & Int(iObjectID / 1024)
 
-                strImagePrefix = strFileNumber & "-" & iPageNum.ToString.PadLeft(4, "0") & ".tif"
+                strImageName = strFileNumber & "-" & iPageNum.ToString.PadLeft(4, "0") & ".tif"
 
                 UpdateStatus("Converting images for doc " & strFileNumber, False)
 
                 ' Verify the source path exists
-                If Directory.Exists(strStamp) Then
+                If Directory.Exists(strSrcFolder) Then
                     ' Loop through and copy each file and build the dest and relative path
-                    Dim dirInfo As New DirectoryInfo(strStamp)
+                    Dim dirInfo As New DirectoryInfo(strSrcFolder)
                     Dim File As System.IO.FileInfo
                     Dim arrFiles As FileInfo() = dirInfo.GetFiles("*.bin", SearchOption.TopDirectoryOnly)
 
                     For Each File In arrFiles
 
-                        strImagePrefix = File.Name  ' to get around the .bin extension
+                        strImageName = File.Name  ' to get around the .bin extension
 
                         ' Val reads the leading digits of the file name, so "3000.bin" matches
                         ' object ID 3000. Only the first match is handled because of the Exit For
                         ' below.
-                        If Val(strImagePrefix) = drImages("objectid") Then
-                            strImagePrefix = strImagePrefix.Substring(0, strImagePrefix.LastIndexOf("."))
+                        If Val(strImageName) = drImages("objectid") Then
+                            strImageName = strImageName.Substring(0, strImageName.LastIndexOf("."))
 
-                            strImagePrefix = strFileNumber & "-" & iPageNum.ToString.PadLeft(4, "0") & ".tif"
+                            strImageName = strFileNumber & "-" & iPageNum.ToString.PadLeft(4, "0") & ".tif"
 
                             sDestImageFolder = sImageRoot & strRelativePath
 
@@ -289,18 +289,18 @@ Partial Public Class frmMain
                                 ' logged and the page continues.
                                 If radCopy.Checked Then
                                     ' Overwrite the file
-                                    If System.IO.File.Exists(sDestImageFolder & "\" & strImagePrefix) Then
+                                    If System.IO.File.Exists(sDestImageFolder & "\" & strImageName) Then
                                         Try
-                                            System.IO.File.Copy(File.FullName, sDestImageFolder & "\" & strImagePrefix, True)
+                                            System.IO.File.Copy(File.FullName, sDestImageFolder & "\" & strImageName, True)
                                         Catch ex As Exception
-                                            WriteLogEntry("Overwriting file " & strImagePrefix)
+                                            WriteLogEntry("Overwriting file " & strImageName)
                                             bCopyFailed = True
                                         End Try
                                     Else
                                         Try
-                                            System.IO.File.Copy(File.FullName, sDestImageFolder & "\" & strImagePrefix, True)
+                                            System.IO.File.Copy(File.FullName, sDestImageFolder & "\" & strImageName, True)
                                         Catch ex As Exception
-                                            WriteLogEntry(strImagePrefix & " image file could not be copied")
+                                            WriteLogEntry(strImageName & " image file could not be copied")
                                             bCopyFailed = True
                                         End Try
                                     End If
@@ -308,17 +308,17 @@ Partial Public Class frmMain
                                 ElseIf radCopySkip.Checked Then
                                     ' Skip if it already exists
                                     Try
-                                        System.IO.File.Copy(File.FullName, sDestImageFolder & "\" & strImagePrefix)
+                                        System.IO.File.Copy(File.FullName, sDestImageFolder & "\" & strImageName)
                                     Catch ex As Exception
-                                        WriteLogEntry(strImagePrefix & " image file already exists")
+                                        WriteLogEntry(strImageName & " image file already exists")
                                         bCopyFailed = True
                                     End Try
                                 Else
                                     ' Just move the file
                                     Try
-                                        System.IO.File.Move(File.FullName, sDestImageFolder & "\" & strImagePrefix)
+                                        System.IO.File.Move(File.FullName, sDestImageFolder & "\" & strImageName)
                                     Catch ex As Exception
-                                        WriteLogEntry(strImagePrefix & " image file already exists")
+                                        WriteLogEntry(strImageName & " image file already exists")
                                         bCopyFailed = True
                                     End Try
                                 End If
@@ -327,7 +327,7 @@ Partial Public Class frmMain
                                 ' failed, and it works on the destination path.
                                 If chkConvertAnnotations.Checked AndAlso Not bCopyFailed Then  ' Convert the Annotations
                                     Try
-                                        objAnnotations.AddAnnotations(iObjectID, sDestImageFolder & "\" & strImagePrefix, True)
+                                        objAnnotations.AddAnnotations(iObjectID, sDestImageFolder & "\" & strImageName, True)
                                     Catch ex As Exception
                                         WriteLogEntry(strFileNumber & "> Error converting annotations: " & File.FullName)
                                     End Try
@@ -343,7 +343,7 @@ Partial Public Class frmMain
                             ' The generated name is restored after a non-matching file, so the
                             ' Images row below always uses file number plus padded page, e.g.
                             ' "A123-0007.tif", even when no file matched.
-                            strImagePrefix = strFileNumber & "-" & iPageNum.ToString.PadLeft(4, "0") & ".tif"
+                            strImageName = strFileNumber & "-" & iPageNum.ToString.PadLeft(4, "0") & ".tif"
                         End If
                     Next
 
@@ -352,18 +352,18 @@ Partial Public Class frmMain
                 End If
 
                 'Look for image record.  If we find one, don't do anything.
-                iImageID = GetImageID(condest, iCurrentDocID, strImagePrefix)
+                iImageID = GetImageID(condest, iCurrentDocID, strImageName)
 
                 If iImageID = 0 Then
                     strSQL = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) VALUES (" _
                         & iCurrentDocID & ", ?, ?, " & iPageNum & ")"
                     cmdInsert.CommandText = strSQL
                     cmdInsert.Parameters.AddWithValue("@RelativePath", strRelativePath)
-                    cmdInsert.Parameters.AddWithValue("@FileName", strImagePrefix)
+                    cmdInsert.Parameters.AddWithValue("@FileName", strImageName)
                     cmdInsert.ExecuteNonQuery()
                     cmdInsert.Parameters.Clear()
                 Else
-                    WriteLogEntry("Image table record exists for FileName " & strImagePrefix)
+                    WriteLogEntry("Image table record exists for FileName " & strImageName)
                 End If
 
             End While
