@@ -29,8 +29,8 @@ Partial Public Class frmMain
         Dim iInstID As Integer
         Dim iInstrumentID As Integer
         Dim iObjectID As Integer
-        Dim iPathID1 As Integer
-        Dim iPathID2 As Integer
+        Dim iAnnPathID As Integer
+        Dim iImagePathID As Integer
         Dim iPages As Integer
         Dim strPg As String
         Dim strAnnPath As String
@@ -39,9 +39,9 @@ Partial Public Class frmMain
         Dim strDocNumFormat As String = String.Empty
         Dim strFName As String
         Dim strSrcFolder As String
-        Dim strDestSrcFolder As String
+        Dim strSrcRoot As String
+        Dim strRelFolder As String
         Dim strDestFolder As String
-        Dim strDestFolder2 As String
         Dim strImageFolder As String
         Dim strDeptName As String
         Dim strqField1 As String
@@ -50,19 +50,19 @@ Partial Public Class frmMain
         Dim strDate As String = String.Empty
         Dim strImageFName As String = String.Empty
         Dim strSQL As String
-        Dim strDeptFolder As String = String.Empty
+        Dim strImageFolderName As String = String.Empty
 
         ' Val yields 0 for non-numeric text.
         If txtSrcImages.Text <> "" Then
-            iPathID2 = Val(txtSrcImages.Text & "")
+            iImagePathID = Val(txtSrcImages.Text & "")
         Else
-            iPathID2 = 1
+            iImagePathID = 1
         End If
 
         If txtAnnPath.Text <> "" Then
-            iPathID1 = Val(txtAnnPath.Text & "")
+            iAnnPathID = Val(txtAnnPath.Text & "")
         Else
-            iPathID1 = 2
+            iAnnPathID = 2
         End If
 
         strDocNumFormat = txtDocNumber.Text & String.Empty
@@ -82,13 +82,13 @@ Partial Public Class frmMain
             strDate = CStr(DateValue("1/1/1908"))
         End If
 
-        strDeptFolder = txtImageFolderName.Text & String.Empty
+        strImageFolderName = txtImageFolderName.Text & String.Empty
 
         ' An empty folder name falls back to MISC.
-        If String.IsNullOrEmpty(strDeptFolder) Then
-            strDeptFolder = "MISC"
+        If String.IsNullOrEmpty(strImageFolderName) Then
+            strImageFolderName = "MISC"
         Else
-            strDeptFolder = txtImageFolderName.Text
+            strImageFolderName = txtImageFolderName.Text
         End If
 
         strSQL = "SELECT * FROM xtender." & sDTname
@@ -194,12 +194,12 @@ Partial Public Class frmMain
 
             strDeptName = GetDeptName(condest, iDocIDCopy)
 
-            strSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iPathID2
+            strSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iImagePathID
             cmd_GetNV.CommandText = strSQL
-            strDestSrcFolder = cmd_GetNV.ExecuteScalar & "\" & strDeptFolder & "\0"
+            strSrcRoot = cmd_GetNV.ExecuteScalar & "\" & strImageFolderName & "\0"
 
             'get the annotation path
-            strSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iPathID1
+            strSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iAnnPathID
             cmd_GetNV.CommandText = strSQL
 
             strAnnPath = cmd_GetNV.ExecuteScalar & "\0"
@@ -210,7 +210,7 @@ Partial Public Class frmMain
 
             ' The doubled backslashes put literal separators between year, month abbreviation and
             ' two-digit day.
-            strDestFolder = strDeptName & "\" & Format(dDate, "yyyy\\MMM\\dd")
+            strRelFolder = strDeptName & "\" & Format(dDate, "yyyy\\MMM\\dd")
 
             'For each ae_link record
             Do While drObjects.Read
@@ -225,7 +225,7 @@ Partial Public Class frmMain
 
                 ' Source images are bucketed 1024 objects per subfolder. For example, object 2500
                 ' gives Int(2500 / 1024) = 2, so the file is looked for under ...\0\2.
-                strSrcFolder = strDestSrcFolder & "\" & CStr(Int(iObjectID / 1024))
+                strSrcFolder = strSrcRoot & "\" & CStr(Int(iObjectID / 1024))
 
                 ' This is the default file name, e.g. doc A12, page 3 gives A12-0003.tif. It is
                 ' also what the Images row gets when no matching .bin file is found.
@@ -246,26 +246,26 @@ Partial Public Class frmMain
 
                             strImageFName = strDocNum & "-" & iPages.ToString.PadLeft(4, "0"c) & ".tif"
 
-                            strDestFolder2 = strImageFolder & strDestFolder
+                            strDestFolder = strImageFolder & strRelFolder
 
-                            If Not Directory.Exists(strDestFolder2) Then
-                                Directory.CreateDirectory(strDestFolder2)
+                            If Not Directory.Exists(strDestFolder) Then
+                                Directory.CreateDirectory(strDestFolder)
                             End If
 
                             If File.Exists(ObjectFile.FullName) Then
 
                                 ' Move into the images folder
                                 If radCopy.Checked Then
-                                    If File.Exists(strDestFolder2 & "\" & strImageFName) Then
+                                    If File.Exists(strDestFolder & "\" & strImageFName) Then
                                         Try
-                                            File.Copy(ObjectFile.FullName, strDestFolder2 & "\" & strImageFName, True)
+                                            File.Copy(ObjectFile.FullName, strDestFolder & "\" & strImageFName, True)
                                         Catch ex As Exception
                                             WriteLogEntry("Overwriting file " & strImageFName)
                                             bCopyFailed = True
                                         End Try
                                     Else
                                         Try
-                                            File.Copy(ObjectFile.FullName, strDestFolder2 & "\" & strImageFName, True)
+                                            File.Copy(ObjectFile.FullName, strDestFolder & "\" & strImageFName, True)
                                         Catch ex As Exception
                                             WriteLogEntry(strImageFName & " image file could not be copied")
                                             bCopyFailed = True
@@ -273,14 +273,14 @@ Partial Public Class frmMain
                                     End If
                                 ElseIf radCopySkip.Checked Then
                                     Try
-                                        File.Copy(ObjectFile.FullName, strDestFolder2 & "\" & strImageFName)
+                                        File.Copy(ObjectFile.FullName, strDestFolder & "\" & strImageFName)
                                     Catch ex As Exception
                                         WriteLogEntry(strImageFName & " image file already exists")
                                         bCopyFailed = True
                                     End Try
                                 Else
                                     Try
-                                        File.Move(ObjectFile.FullName, strDestFolder2 & "\" & strImageFName)
+                                        File.Move(ObjectFile.FullName, strDestFolder & "\" & strImageFName)
                                     Catch ex As Exception
                                         WriteLogEntry(strImageFName & " image file already exists")
                                         bCopyFailed = True
@@ -291,7 +291,7 @@ Partial Public Class frmMain
                                 ' Images row.
                                 If chkConvertAnnotations.Checked = True AndAlso Not bCopyFailed Then
                                     Try
-                                        objAnnotations.AddAnnotations(iObjectID, strDestFolder2 & "\" & strImageFName, True)
+                                        objAnnotations.AddAnnotations(iObjectID, strDestFolder & "\" & strImageFName, True)
                                     Catch ex As Exception
                                         WriteLogEntry(strDocNum & "> Error converting annotations: " & ObjectFile.FullName)
                                     End Try
@@ -318,7 +318,7 @@ Partial Public Class frmMain
                 iImageID = GetImageID(condest, iDocIDCopy, strImageFName)
 
                 If iImageID = 0 Then
-                    strSQL = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) VALUES (" & iDocIDCopy & ", '" & SqlSafe(strDestFolder) & "', '" & SqlSafe(strImageFName) & "', " & iPages & ")"
+                    strSQL = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) VALUES (" & iDocIDCopy & ", '" & SqlSafe(strRelFolder) & "', '" & SqlSafe(strImageFName) & "', " & iPages & ")"
                     cmdDest.CommandText = strSQL
                     cmdDest.ExecuteNonQuery()
                 Else
