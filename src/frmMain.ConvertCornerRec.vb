@@ -24,8 +24,8 @@ Partial Public Class frmMain
 
         Dim dtInstruments As DataTable
         Dim dIDate As DateTime
-        Dim iSrcPath As Integer
-        Dim iDestPath As Integer
+        Dim iAnnPathID As Integer
+        Dim iImagePathID As Integer
         Dim iCurDeptID As Integer
         Dim iInstrumentID As Integer
         Dim iSrcDocID As Integer
@@ -42,7 +42,7 @@ Partial Public Class frmMain
         Dim sRange As String
         Dim sSection As String
         Dim sSrcPath As String
-        Dim sDestPath As String
+        Dim sAnnPath As String
 
         Dim sBook As String = String.Empty
         Dim sPage As String = String.Empty
@@ -60,18 +60,18 @@ Partial Public Class frmMain
         Dim sFileNum As String
         Dim sInputDate As String
 
-        'Check for empty destination path value
+        'Check for empty image path value
         If txtSrcImages.Text <> "" Then
-            iDestPath = Val(txtSrcImages.Text & "")
+            iImagePathID = Val(txtSrcImages.Text & "")
         Else
-            iDestPath = 1
+            iImagePathID = 1
         End If
 
-        'Check for empty source path value
+        'Check for empty annotation path value
         If txtAnnPath.Text <> "" Then
-            iSrcPath = Val(txtAnnPath.Text & "")
+            iAnnPathID = Val(txtAnnPath.Text & "")
         Else
-            iSrcPath = 2
+            iAnnPathID = 2
         End If
 
         sDocNumber = txtDocNumber.Text & ""
@@ -115,7 +115,7 @@ Partial Public Class frmMain
 
         'Loop through documents
         Do While rDocs.Read
-            Dim tx1 As String
+            Dim sTownship As String
             iSrcDocID = Val(rDocs.Item("docid") & "")
             sFileNum = Trim(rDocs.Item("field1") & "")
 
@@ -125,10 +125,10 @@ Partial Public Class frmMain
                 ' For example, a section of "5" is stored as "05".
                 sSection = sSection.PadLeft(2, "0")
             End If
-            tx1 = rDocs.Item("field3") & ""
+            sTownship = rDocs.Item("field3") & ""
             ' A township of "0" is stored as empty text.
-            If tx1 = "0" Then
-                tx1 = String.Empty
+            If sTownship = "0" Then
+                sTownship = String.Empty
             End If
 
             sRange = rDocs.Item("field4") & ""
@@ -228,7 +228,7 @@ Partial Public Class frmMain
                             iDocID & ", " & _
                             iCityID & ", " & _
                             iSubdivisionID & ", " & _
-                            "'" & SqlSafe(tx1) & "', " & _
+                            "'" & SqlSafe(sTownship) & "', " & _
                             "'" & SqlSafe(sRange) & "', " & _
                             "'" & SqlSafe(sSection) & "', " & _
                             "'" & SqlSafe(sNotes) & "'" & _
@@ -257,16 +257,16 @@ Partial Public Class frmMain
             sDeptName = GetDeptName(condest, iDocID)
 
             'Get root path to the images
-            sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iDestPath
+            sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iImagePathID
             cmdPaths.CommandText = sSQL
             ' Source images sit under "<path>\<folder name>\0", with one numbered subfolder per
             ' block of object ids.
             sSrcPath = cmdPaths.ExecuteScalar & "\" & sImagesSrcRoot & "\0"
 
             'Get root path
-            sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iSrcPath
+            sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iAnnPathID
             cmdPaths.CommandText = sSQL
-            sDestPath = cmdPaths.ExecuteScalar & "\0"
+            sAnnPath = cmdPaths.ExecuteScalar & "\0"
 
             'Relative document folder
             dIDate = DateValue(sInputDate) & ""
