@@ -14,7 +14,7 @@ Partial Public Class frmMain
         Dim srcDTdt As OleDbDataReader
         Dim srcDLdt As OleDbDataReader
         Dim destInstdt As DataTable
-        Dim sDate As Date
+        Dim recordDate As Date
 
         Dim docID As Integer
         Dim destDocID As Integer
@@ -68,7 +68,7 @@ Partial Public Class frmMain
         destInstdt = GetInstruments(condest)
 
         Dim docTitle As String
-        Dim vb6ImageFolder As String
+        Dim imageFolder As String
 
         ' An entry that is not a valid date falls back to a fixed default record date.
         If IsDate(Me.txtDate.Text) Then
@@ -92,9 +92,9 @@ Partial Public Class frmMain
         Dim imageFolderNameTemp As String
         imageFolderNameTemp = Me.txtImageFolderName.Text & String.Empty
         If String.IsNullOrEmpty(imageFolderNameTemp) Then
-            vb6ImageFolder = "GRANTOR-GRANTEE"
+            imageFolder = "GRANTOR-GRANTEE"
         Else
-            vb6ImageFolder = Me.txtImageFolderName.Text
+            imageFolder = Me.txtImageFolderName.Text
         End If
 
         ' The counter is incremented before its first use, so documents are numbered from the
@@ -122,7 +122,7 @@ Partial Public Class frmMain
             If docCodetemp.Length > 20 Then
                 WriteLogEntry("Truncating DocNumber for doc " & docCodetemp)
                 ' Keeps only the first 20 characters of the document number.
-                docCodetemp = docCodetemp.Substring(0, (docCodetemp.Length - (docCodetemp.Length - 20)))
+                docCodetemp = docCodetemp.Substring(0, 20)
             End If
 
 
@@ -173,9 +173,9 @@ Partial Public Class frmMain
                 cmdDest.CommandText = sSQL
                 ' ExecuteScalar returns Nothing when no row matches, and that converts to 0. A 0
                 ' here means the department and instrument pair is not linked yet.
-                Dim DidExists As Integer = cmdDest.ExecuteScalar()
+                Dim deptInstID As Integer = cmdDest.ExecuteScalar()
 
-                If DidExists = 0 Then
+                If deptInstID = 0 Then
                     sSQL = "INSERT INTO DeptInstruments (DeptID, InstrumentID) VALUES (" & deptID & ", " & instID & ")"
                     cmdDest.CommandText = sSQL
                     cmdDest.ExecuteNonQuery()
@@ -200,18 +200,18 @@ Partial Public Class frmMain
             sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & srcPathID
             cmdSrcSDIR.CommandText = sSQL
             ' Scanned objects live under the base path, then the image folder name, then "\0".
-            scanDir = cmdSrcSDIR.ExecuteScalar() & "\" & vb6ImageFolder & "\0"
+            scanDir = cmdSrcSDIR.ExecuteScalar() & "\" & imageFolder & "\0"
 
             sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & annPathID
             cmdSrcSDIR.CommandText = sSQL
             annDir = cmdSrcSDIR.ExecuteScalar() & "\0"
 
-            sDate = DateValue(tempDate) & ""
+            recordDate = DateValue(tempDate) & ""
 
             Dim destSubDir As String
             ' The "\\" separators give year\month-abbreviation\day subfolders under the department
             ' name.
-            destSubDir = deptName & "\" & Format(sDate, "yyyy\\MMM\\dd")
+            destSubDir = deptName & "\" & Format(recordDate, "yyyy\\MMM\\dd")
 
             While srcDLdt.Read()
                 pageNumber = Val(srcDLdt("pagenum") & "")
@@ -224,10 +224,10 @@ Partial Public Class frmMain
                 ' gives Int(2.44) = 2, so the folder is ...\0\2.
                 srcSubDir = scanDir & "\" & Int(objectID / 1024)
 
-                Dim srcFilePP As String
+                Dim fileName As String
                 ' Sets the target name before searching, so the Images row below gets a name even
                 ' when no matching .bin file is found.
-                srcFilePP = docCodetemp & "-" & pageNumber.ToString.PadLeft(4, "0") & ".tif"
+                fileName = docCodetemp & "-" & pageNumber.ToString.PadLeft(4, "0") & ".tif"
 
                 UpdateStatus("Converting images for doc " & docCodetemp, False)
 
@@ -235,12 +235,12 @@ Partial Public Class frmMain
                     Dim dirInfo As New DirectoryInfo(srcSubDir)
                     Dim subFile As FileInfo
                     For Each subFile In dirInfo.GetFiles("*.bin", SearchOption.TopDirectoryOnly)
-                        srcFilePP = subFile.Name
+                        fileName = subFile.Name
                         ' Val reads the leading digits of the file name, so "2500.bin" matches
                         ' objectid 2500.
-                        If Val(srcFilePP) = srcDLdt("objectid") Then
-                            srcFilePP = srcFilePP.Substring(0, srcFilePP.LastIndexOf("."))
-                            srcFilePP = docCodetemp & "-" & pageNumber.ToString.PadLeft(4, "0") & ".tif"
+                        If Val(fileName) = srcDLdt("objectid") Then
+                            fileName = fileName.Substring(0, fileName.LastIndexOf("."))
+                            fileName = docCodetemp & "-" & pageNumber.ToString.PadLeft(4, "0") & ".tif"
                             Dim destDir As String
                             destDir = imagePath & destSubDir
                             If Not Directory.Exists(destDir) Then
@@ -248,20 +248,20 @@ Partial Public Class frmMain
                             End If
                             If System.IO.File.Exists(subFile.FullName) Then
                                 If Me.radCopy.Checked Then
-                                    If File.Exists(destDir & "\" & srcFilePP) Then
+                                    If File.Exists(destDir & "\" & fileName) Then
                                         Try
                                             ' Overwrite mode. A copy failure is logged and the
                                             ' loop goes on to the next page.
-                                            File.Copy(subFile.FullName, destDir & "\" & srcFilePP, True)
+                                            File.Copy(subFile.FullName, destDir & "\" & fileName, True)
                                         Catch ex As Exception
-                                            WriteLogEntry("Overwriting file " & srcFilePP)
+                                            WriteLogEntry("Overwriting file " & fileName)
                                             bCopyFailed = True
                                         End Try
                                     Else
                                         Try
-                                            File.Copy(subFile.FullName, destDir & "\" & srcFilePP, True)
+                                            File.Copy(subFile.FullName, destDir & "\" & fileName, True)
                                         Catch ex As Exception
-                                            WriteLogEntry(srcFilePP & " image file could not be copied")
+                                            WriteLogEntry(fileName & " image file could not be copied")
                                             bCopyFailed = True
                                         End Try
                                     End If
@@ -270,18 +270,18 @@ Partial Public Class frmMain
                                         Try
                                             ' Copy without overwrite throws when the target
                                             ' exists. That file is logged and left as it is.
-                                            File.Copy(subFile.FullName, destDir & "\" & srcFilePP)
+                                            File.Copy(subFile.FullName, destDir & "\" & fileName)
                                         Catch ex As Exception
-                                            WriteLogEntry(srcFilePP & " image file already exists")
+                                            WriteLogEntry(fileName & " image file already exists")
                                             bCopyFailed = True
                                         End Try
                                     Else
                                         Try
                                             ' Move mode removes the source file, so a repeated run
                                             ' finds nothing to move for pages already moved.
-                                            File.Move(subFile.FullName, destDir & "\" & srcFilePP)
+                                            File.Move(subFile.FullName, destDir & "\" & fileName)
                                         Catch ex As Exception
-                                            WriteLogEntry(srcFilePP & " image file already exists")
+                                            WriteLogEntry(fileName & " image file already exists")
                                             bCopyFailed = True
                                         End Try
                                     End If
@@ -290,7 +290,7 @@ Partial Public Class frmMain
                                     Try
                                         ' Annotation errors are only logged, and the page still
                                         ' gets its Images row.
-                                        AX.AddAnnotations(objectID, destDir & "\" & srcFilePP, True)
+                                        AX.AddAnnotations(objectID, destDir & "\" & fileName, True)
                                     Catch exAnnotation As Exception
                                         WriteLogEntry(docCodetemp & "> Error converting annotations: " & subFile.FullName)
                                     End Try
@@ -306,7 +306,7 @@ Partial Public Class frmMain
                         Else
                             ' Resets the name after a non-matching file, so a leftover file name
                             ' is never recorded.
-                            srcFilePP = docCodetemp & "-" & pageNumber.ToString.PadLeft(4, "0") & ".tif"
+                            fileName = docCodetemp & "-" & pageNumber.ToString.PadLeft(4, "0") & ".tif"
 
                         End If
 
@@ -315,26 +315,26 @@ Partial Public Class frmMain
                     WriteLogEntry("File not found for doc " & docCodetemp)
                 End If
 
-                Dim strictImageID As Integer
+                Dim imageID As Integer
 
-                strictImageID = GetImageID(condest, actualDocID, srcFilePP)
+                imageID = GetImageID(condest, actualDocID, fileName)
 
                 ' Checking by document and file name first keeps a repeated run from adding
                 ' duplicate Images rows.
-                If strictImageID = 0 Then
+                If imageID = 0 Then
 
                     ' OLE DB binds "?" placeholders by position, so the parameters must be added
                     ' in the same order as the columns.
                     sSQL = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) VALUES (" & actualDocID & ", ?, ?, " & pageNumber & ")"
                     cmdDest.CommandText = sSQL
                     cmdDest.Parameters.AddWithValue("@RelativePath", destSubDir)
-                    cmdDest.Parameters.AddWithValue("@FileName", srcFilePP)
+                    cmdDest.Parameters.AddWithValue("@FileName", fileName)
                     cmdDest.ExecuteNonQuery()
                     ' cmdDest is shared by all the statements, so leftover parameters would be
                     ' sent with the next command.
                     cmdDest.Parameters.Clear()
                 Else
-                    WriteLogEntry("Image table record exists for FileName " & srcFilePP)
+                    WriteLogEntry("Image table record exists for FileName " & fileName)
                 End If
 
             End While
