@@ -28,22 +28,22 @@ Partial Public Class frmMain
         Dim dDTDate As Date
         Dim sDTDate As String
         Dim lSrcDocID As Integer
+        Dim lFoundDocID As Integer
         Dim lDocID As Integer
-        Dim lImageID As Integer
         Dim lExistingImageID As Integer
         Dim lDeptID As Integer
         Dim lDocInstID As Integer
         Dim lInstrumentID As Integer
         Dim lImagesPathID As Integer
         Dim lAnnsPathID As Integer
-        Dim sDir As String
-        Dim sResLoc As String
+        Dim sNotes As String
+        Dim sAnnPath As String
         Dim sSQL As String
         Dim sNewImage As String
         Dim sAnnotationString As String = String.Empty
         Dim sActualImagePath As String
         Dim sBookPage As String = String.Empty
-        Dim sInstrument As String = String.Empty
+        Dim sBook As String = String.Empty
 
         If txtSrcImages.Text <> "" Then
             ' Val reads only the leading digits, so non-numeric text gives path ID 0 rather than
@@ -71,7 +71,7 @@ Partial Public Class frmMain
         srcPathCmd.Connection = conSrc
         destCmd.Connection = condest
 
-        Dim instID As String
+        Dim sFileNumber As String
         Dim strInstruments As String = cboInstruments.Text
         rsDestInst = GetInstruments(condest)
         ' One record date is applied to every converted document. Text that is not a date falls
@@ -95,9 +95,9 @@ Partial Public Class frmMain
             sNumber = sNumber.Replace("[field2]", Trim(rsSrcDocs("field2") & String.Empty))
 
             ''update book transposition
-            instID = ""
-            sInstrument = rsSrcDocs("field2") & ""
-            sDir = rsSrcDocs("field1") & ""
+            sFileNumber = ""
+            sBook = rsSrcDocs("field2") & ""
+            sNotes = rsSrcDocs("field1") & ""
             sBookPage = String.Empty
             ' 0 when no department is chosen.
             If cboDepartments.Text <> "" Then lDeptID = GetDeptID(condest, cboDepartments.Text) Else lDeptID = 0
@@ -115,23 +115,23 @@ Partial Public Class frmMain
 
             UpdateStatus("Converting plats for doc " & sNumber, False)
             'retrieve docID, if zero, create record
-            lDocID = GetDocID(condest, sNumber)
+            lFoundDocID = GetDocID(condest, sNumber)
             ' For an existing document the DocID is used as is. For a new one it is read back
             ' after the insert.
-            lImageID = lDocID
+            lDocID = lFoundDocID
 
-            If lDocID = 0 Then
+            If lFoundDocID = 0 Then
 
                 sSQL = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, FileNumber, Notes, CreateDateTime) VALUES ('" & _
-                        SqlSafe(sNumber) & "', " & lDeptID & ", " & lNumObjects & ", '" & sDTDate & "', '" & instID & _
-                        "', '" & SqlSafe(sDir) & "', '" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
+                        SqlSafe(sNumber) & "', " & lDeptID & ", " & lNumObjects & ", '" & sDTDate & "', '" & sFileNumber & _
+                        "', '" & SqlSafe(sNotes) & "', '" & Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
 
                 'Save it into the new DB
                 destCmd.CommandText = sSQL
                 destCmd.ExecuteNonQuery()
                 'Get the new DocID
 
-                lImageID = GetDocID(condest, sNumber)
+                lDocID = GetDocID(condest, sNumber)
                 ' The instrument is only resolved when a document is created. After inserting a
                 ' missing instrument, the lookup table is reloaded so its new ID can be found.
                 lInstrumentID = GetInstrumentID(rsDestInst, strInstruments)
@@ -144,13 +144,13 @@ Partial Public Class frmMain
                     lInstrumentID = GetInstrumentID(rsDestInst, strInstruments)
                 End If
                 'Add the record to the EventLog
-                sSQL = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [Workstation]) VALUES ('Document Created', " & 1 & ", '" & Now.ToLongTimeString & " " & Now.ToShortDateString & "', 'Document was converted into Document Pro.', " & 2 & ", " & lImageID & ", '" & Me.GetMachineName & "')"
+                sSQL = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [Workstation]) VALUES ('Document Created', " & 1 & ", '" & Now.ToLongTimeString & " " & Now.ToShortDateString & "', 'Document was converted into Document Pro.', " & 2 & ", " & lDocID & ", '" & Me.GetMachineName & "')"
 
                 destCmd.CommandText = sSQL
                 destCmd.ExecuteNonQuery()
                 'Add the record to the DocInstruments
                 sSQL = "INSERT INTO DocInstruments ([DocID], [InstrumentID], [Book], [Page], [IsPrimary]) VALUES (" & _
-                        lImageID & ", " & lInstrumentID & ", '" & SqlSafe(sInstrument) & "', '" & SqlSafe(sBookPage) & "', " & 1 & ")"
+                        lDocID & ", " & lInstrumentID & ", '" & SqlSafe(sBook) & "', '" & SqlSafe(sBookPage) & "', " & 1 & ")"
                 destCmd.CommandText = sSQL
                 destCmd.ExecuteNonQuery()
                 'See if it exists in DeptInstruments
@@ -184,7 +184,7 @@ Partial Public Class frmMain
             sNewImage = destCmd.ExecuteScalar & "\Images\"
 
             'get the department name of the document from the destination DB
-            Dim sDeptName As String = Me.GetDeptName(condest, lImageID)
+            Dim sDeptName As String = Me.GetDeptName(condest, lDocID)
 
             'Grab the Source Image Path
             sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & lImagesPathID
@@ -195,7 +195,7 @@ Partial Public Class frmMain
 
             sSQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " & lAnnsPathID
             srcPathCmd.CommandText = sSQL
-            sResLoc = srcPathCmd.ExecuteScalar & "\0"
+            sAnnPath = srcPathCmd.ExecuteScalar & "\0"
 
             'WE HAVE TO HAVE A DATE #############################
             dDTDate = DateValue(sDTDate) & ""
@@ -292,10 +292,10 @@ Partial Public Class frmMain
                 End If
                 ' The Images row is keyed on DocID and file name, so a rerun does not add
                 ' duplicates. The row is written even when no source file was found.
-                lExistingImageID = GetImageID(condest, lImageID, sFileName)
+                lExistingImageID = GetImageID(condest, lDocID, sFileName)
                 If lExistingImageID = 0 Then
                     'Finally save the image record to the DB
-                    sSQL = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) VALUES (" & lImageID & ", '" & SqlSafe(relSLPath) & "', '" & SqlSafe(sFileName) & "', " & pnum & ")"
+                    sSQL = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) VALUES (" & lDocID & ", '" & SqlSafe(relSLPath) & "', '" & SqlSafe(sFileName) & "', " & pnum & ")"
                     destCmd.CommandText = sSQL
                     destCmd.ExecuteNonQuery()
                 Else
