@@ -23,7 +23,7 @@ Partial Public Class frmMain
         Dim sDestPath As String
         Dim sTargetPath As String
         Dim sCurPath As String
-        Dim sInstPath As String
+        Dim sAnnPath As String
         Dim dtRecord As DateTime
         Dim sInst As String
         Dim sRecDate As String
@@ -33,11 +33,11 @@ Partial Public Class frmMain
         Dim iDepartmentID As Integer
         Dim iDocID As Integer
         Dim iFoundDocID As Integer
-        Dim iTestID As Integer
+        Dim iSrcDocID As Integer
         Dim iImageID As Integer
         Dim iPageNum As Integer
         Dim iSrcPath As Integer
-        Dim iDestPath As Integer
+        Dim iAnnPath As Integer
         Dim iObjID As Integer
         Dim iPages As Integer
         Dim sFileName As String
@@ -45,7 +45,7 @@ Partial Public Class frmMain
         Dim sPage As String = String.Empty
         Dim sFileNumber As String = String.Empty
         Dim imPath As String
-        Dim sDupPath As String
+        Dim sDeptName As String
         Dim sBaseFolder As String
         '----------------------------
         '     Set variables
@@ -60,9 +60,9 @@ Partial Public Class frmMain
         End If
         'set the default annotations path
         If txtAnnPath.Text <> "" Then
-            iDestPath = Val(txtAnnPath.Text & "")
+            iAnnPath = Val(txtAnnPath.Text & "")
         Else
-            iDestPath = 2
+            iAnnPath = 2
         End If
         'assign the doc number from the text box -- add blank to avoid an empty string
         sFileNumber = txtDocNumber.Text & ""
@@ -93,7 +93,7 @@ Partial Public Class frmMain
         dtr = cmdIndex.ExecuteReader
         Do While dtr.Read = True
             'get the doc id
-            iTestID = Val(dtr("docid") & "")
+            iSrcDocID = Val(dtr("docid") & "")
             sFileNumber = Trim(dtr("field1") & "") 'This field holds the DocNumber
             '------------------------------------------------------------------------
             'set other values.  DocNumber can also serve for the DocDisplayName
@@ -231,7 +231,7 @@ Partial Public Class frmMain
             '   Pages
             '----------------------------------------------------------------------------
             SQL = "SELECT * FROM xtender." & sDLname & " WHERE DocID = " _
-                & iTestID & " ORDER BY ObjectID"
+                & iSrcDocID & " ORDER BY ObjectID"
             ' Pages come back in ObjectID order, not page order.
             cmdImages.CommandText = SQL
             drPages = cmdImages.ExecuteReader
@@ -243,16 +243,16 @@ Partial Public Class frmMain
             '----------------------------------------------------------------------------
             '   Source and destination paths
             '----------------------------------------------------------------------------
-            sDupPath = GetDeptName(condest, iDocID) 'Get the department
+            sDeptName = GetDeptName(condest, iDocID) 'Get the department
             SQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " _
                 & iSrcPath
             cmdPath.CommandText = SQL
             ' The source root joins the ae_paths entry, the image folder name and "\0".
             sCurPath = cmdPath.ExecuteScalar & "\" & sBaseFolder & "\0"
             SQL = "SELECT path FROM xtender.ae_paths WHERE pathid = " _
-                & iDestPath
+                & iAnnPath
             cmdPath.CommandText = SQL
-            sInstPath = cmdPath.ExecuteScalar & "\0"
+            sAnnPath = cmdPath.ExecuteScalar & "\0"
             '----------------------------------------------------------------------------
             '   Date path
             '----------------------------------------------------------------------------
@@ -260,7 +260,7 @@ Partial Public Class frmMain
             ' In the format string "\\" gives a literal backslash, so 3/5/2001 becomes
             ' "2001\Mar\05" under the department folder; the month text follows the current
             ' culture.
-            imPath = sDupPath & "\" & Format(dtRecord, "yyyy\\MMM\\dd")
+            imPath = sDeptName & "\" & Format(dtRecord, "yyyy\\MMM\\dd")
             Do While drPages.Read = True
                 iPageNum = Val(drPages("pagenum") & "")
                 sPage = iPageNum.ToString.PadLeft(4, "0")

@@ -88,7 +88,7 @@ Partial Public Class frmMain
         Dim sDocNumber As String
         Dim iPage As Integer
         Dim sSection As String
-        Dim sTwonship As String
+        Dim sTownship As String
         Dim sRange As String
         Dim sCity As String
         Dim sSub As String
@@ -103,7 +103,7 @@ Partial Public Class frmMain
         Dim sSrcImagePath As String
         Dim sAnnPath As String
         Dim sDestPath As String
-        Dim sFileName As String
+        Dim sSrcFolder As String
         Dim sRelFileName As String
 
         ' Path IDs point into xtender.ae_paths. A blank box gives 1 for images and 2 for
@@ -163,9 +163,9 @@ Partial Public Class frmMain
                 ' Single-digit sections get a leading zero, e.g. "5" becomes "05".
                 sSection = sSection.PadLeft(2, "0")
             End If
-            sTwonship = rsSrc("field5") & ""
+            sTownship = rsSrc("field5") & ""
             ' A township or range of "0" is stored as empty.
-            If sTwonship = "0" Then sTwonship = String.Empty
+            If sTownship = "0" Then sTownship = String.Empty
             sRange = rsSrc("field6") & ""
             If sRange = "0" Then sRange = String.Empty
             sSub = rsSrc("field8") & ""
@@ -246,7 +246,7 @@ Partial Public Class frmMain
                 End If
 
                 sCmd = "INSERT INTO Legals ([DocID], [CityID], [SubdivisionID], [Twp], [Rge], [Sec], [Notes]) VALUES (" &
-                    lDocID & ", " & lCity & ", " & lSubID & ", '" & SqlSafe(sTwonship) & "', '" & SqlSafe(sRange) & "', '" & SqlSafe(sSection) & "', '" & SqlSafe(sNote) & "'" &
+                    lDocID & ", " & lCity & ", " & lSubID & ", '" & SqlSafe(sTownship) & "', '" & SqlSafe(sRange) & "', '" & SqlSafe(sSection) & "', '" & SqlSafe(sNote) & "'" &
                     ")"
                 cmdDest.CommandText = sCmd
                 cmdDest.ExecuteNonQuery()
@@ -287,11 +287,11 @@ Partial Public Class frmMain
                 sPage = iPage.ToString.PadLeft(4, "0")
                 lObjID = Val(rsSrcPics("objectid") & "")
                 bCopyFailed = False
-                sFileName = sSrcImagePath & "\" & Int(lObjID / 1024)
+                sSrcFolder = sSrcImagePath & "\" & Int(lObjID / 1024)
                 sRelFileName = sDocNumber & "-" & iPage.ToString.PadLeft(4, "0") & ".tif"
                 UpdateStatus("Converting images for doc " & sDocNumber, False)
-                If Directory.Exists(sFileName) Then
-                    Dim dInfo As New DirectoryInfo(sFileName)
+                If Directory.Exists(sSrcFolder) Then
+                    Dim dInfo As New DirectoryInfo(sSrcFolder)
                     For Each fiFile As FileInfo In dInfo.GetFiles("*.bin", SearchOption.TopDirectoryOnly)
 
                         sRelFileName = fiFile.Name
