@@ -10,8 +10,8 @@ Partial Public Class frmMain
     ''' and writes its Images record. Both connections must already be open.
     ''' </summary>
     Public Sub ConvertDischarge(ByVal conSrc As OleDbConnection, ByVal condest As OleDb.OleDbConnection)
-        Dim cmdCache As New OleDbCommand
-        Dim cmdLAFBin As New OleDbCommand
+        Dim cmdDocs As New OleDbCommand
+        Dim cmdPages As New OleDbCommand
         Dim cmdFind As New OleDbCommand
         Dim cmdWork As New OleDbCommand
         Dim readAERoot As OleDbDataReader
@@ -32,37 +32,37 @@ Partial Public Class frmMain
         Dim sDoPage As String
         Dim sPagenum As String
         Dim iPageNum As Integer
-        Dim sWorldClassName As String = "U.S. MILITARY"
+        Dim sGrantorName As String = "U.S. MILITARY"
         Dim axAnnotations As New AXAnnotations
-        Dim sWorldClass As String
-        Dim iSGindex As Integer
+        Dim sInstrument As String
+        Dim iGranteeSort As Integer
         Dim sTiffName As String
         Dim bCopyFailed As Boolean
         Dim dRecordDate As Date
         Dim objID As Integer
         Dim iAnnPath As Integer
-        Dim iSGPath As Integer
+        Dim iImagePath As Integer
         Dim sAnnPath As String
-        Dim sSGPath As String
+        Dim sImagePath As String
         Dim sDeptName As String
         Dim sResourcePath As String
         Dim sDischargePath As String
-        Dim sRelPath As String
+        Dim sSrcFolder As String
         Dim fiBin As FileInfo
         Dim diBinFolder As DirectoryInfo
-        Dim sDestAnnFolder As String
+        Dim sRelPath As String
 
         ' Val yields 0 for blank or non-numeric text. These numbers are only used when the
         ' matching box is filled in, as checked further down.
-        iSGPath = Val(txtSrcImages.Text & "")
+        iImagePath = Val(txtSrcImages.Text & "")
         iAnnPath = Val(txtAnnPath.Text & "")
 
-        cmdCache.Connection = conSrc
-        cmdLAFBin.Connection = conSrc
+        cmdDocs.Connection = conSrc
+        cmdPages.Connection = conSrc
         cmdFind.Connection = conSrc
         cmdWork.Connection = condest
 
-        sWorldClass = cboInstruments.Text
+        sInstrument = cboInstruments.Text
         instruments = GetInstruments(condest)
 
         ' When no valid date is entered, 1/1/1900 is used. This date becomes the RecordDateTime
@@ -80,17 +80,17 @@ Partial Public Class frmMain
         End If
 
         ' Rows are sorted by book and page, so rows that share a document number come one after
-        ' another. That is what lets iSGindex count grantees of the same document upward.
+        ' another. That is what lets iGranteeSort count grantees of the same document upward.
         sqlstring = "SELECT * FROM xtender." & sDTname & " ORDER BY field4, field5"
 
-        cmdCache.CommandText = sqlstring
-        readAERoot = cmdCache.ExecuteReader
+        cmdDocs.CommandText = sqlstring
+        readAERoot = cmdDocs.ExecuteReader
 
         While readAERoot.Read
             Dim strLandName As String
             Dim strTract As String
             Dim strAuto As String
-            Dim sAEFullLoginName As String
+            Dim sGranteeName As String
 
             strLandName = readAERoot("field1") & ""
             strTract = readAERoot("field2") & ""
@@ -105,7 +105,7 @@ Partial Public Class frmMain
 
             iPageCount = Val(readAERoot("numobjects") & "")
 
-            sAEFullLoginName = strLandName & ", " & strTract & " " & strAuto
+            sGranteeName = strLandName & ", " & strTract & " " & strAuto
 
 
             'check document length
@@ -115,14 +115,14 @@ Partial Public Class frmMain
             End If
 
             'try to get DocID of existing document record
-            UpdateStatus("Converting discharge for " & sAEFullLoginName, False)
+            UpdateStatus("Converting discharge for " & sGranteeName, False)
             iFoundDocID = GetDocID(condest, sDocNum)
             iDocID = iFoundDocID
 
             'if no doc record exists, then create document, image, and instrument page records
             If iFoundDocID = 0 Then
                 ' we don't have a doc record for this doc
-                iSGindex = 1
+                iGranteeSort = 1
 
                 'create doc record
                 sqlstring = "INSERT INTO Documents (DocNumber, DepartmentID, Pages, RecordDateTime, CreateDateTime) VALUES ('" & _
@@ -140,12 +140,12 @@ Partial Public Class frmMain
 
 
                 'get the instrumentid or create a new one
-                iInstrID = GetInstrumentID(instruments, sWorldClass)
+                iInstrID = GetInstrumentID(instruments, sInstrument)
                 ' The instrument list is reloaded after the insert, so the new row's ID is found
                 ' here and by later rows without inserting it again.
                 If iInstrID = 0 Then
-                    'create new world class
-                    sqlstring = "INSERT INTO Instruments ([Name], [IsDocumentType], [Active], [CanRelease]) Values ('" & SqlSafe(sWorldClass) & "', " & 1 & ", " & 1 & ", " & 0 & ")"
+                    'create new instrument
+                    sqlstring = "INSERT INTO Instruments ([Name], [IsDocumentType], [Active], [CanRelease]) Values ('" & SqlSafe(sInstrument) & "', " & 1 & ", " & 1 & ", " & 0 & ")"
 
                     cmdWork.CommandText = sqlstring
                     cmdWork.ExecuteNonQuery()
@@ -153,7 +153,7 @@ Partial Public Class frmMain
                     instruments.Clear()
                     instruments = GetInstruments(condest)
 
-                    iInstrID = GetInstrumentID(instruments, sWorldClass)
+                    iInstrID = GetInstrumentID(instruments, sInstrument)
                 End If
 
                 sqlstring = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [Workstation]) " & _
@@ -187,7 +187,7 @@ Partial Public Class frmMain
                 'create grantor partyname
                 sqlstring = "INSERT INTO Parties (Docid, PartyName, PartyType, SortOrder) VALUES ( " & _
                             iDocID & ", '" & _
-                            SqlSafe(sWorldClassName) & "', " & _
+                            SqlSafe(sGrantorName) & "', " & _
                             1 & ", " & _
                             1 & ")"
 
@@ -201,20 +201,20 @@ Partial Public Class frmMain
             'create grantee partyname record
             sqlstring = "INSERT INTO Parties (Docid, PartyName, PartyType, SortOrder) VALUES ( " & _
                         iDocID & ", '" & _
-                        SqlSafe(sAEFullLoginName) & "', " & _
+                        SqlSafe(sGranteeName) & "', " & _
                         2 & ", " & _
-                        iSGindex & ")"
+                        iGranteeSort & ")"
 
             cmdWork.CommandText = sqlstring
             cmdWork.ExecuteNonQuery()
-            iSGindex = iSGindex + 1
+            iGranteeSort = iGranteeSort + 1
 
             'get bin root objects for secondary grantee page images
             sqlstring = "SELECT * FROM xtender." & sDLname & " WHERE docid = " & iAEDocID & _
                         " ORDER BY objectid"
 
-            cmdLAFBin.CommandText = sqlstring
-            readAEBin = cmdLAFBin.ExecuteReader
+            cmdPages.CommandText = sqlstring
+            readAEBin = cmdPages.ExecuteReader
 
             sqlstring = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
             cmdWork.CommandText = sqlstring
@@ -227,11 +227,11 @@ Partial Public Class frmMain
             If txtSrcImages.Text = "" Then
                 sqlstring = "SELECT path FROM xtender.ae_paths WHERE pathid = 4"
             Else
-                sqlstring = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iSGPath
+                sqlstring = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iImagePath
             End If
 
             cmdFind.CommandText = sqlstring
-            sSGPath = cmdFind.ExecuteScalar & "\0"
+            sImagePath = cmdFind.ExecuteScalar & "\0"
 
             If txtAnnPath.Text = "" Then
                 sqlstring = "SELECT path FROM xtender.ae_paths WHERE pathid = 5"
@@ -247,7 +247,7 @@ Partial Public Class frmMain
 
             ' All images go under the department name and then the record date, e.g. 3/5/1944
             ' gives "1944\Mar\05". The month name follows the current culture.
-            sDestAnnFolder = sDeptName & "\" & Format(dRecordDate, "yyyy\\MMM\\dd")
+            sRelPath = sDeptName & "\" & Format(dRecordDate, "yyyy\\MMM\\dd")
 
             While readAEBin.Read
                 iPageNum = Val(readAEBin("pagenum") & "")
@@ -257,14 +257,14 @@ Partial Public Class frmMain
 
                 ' Objects are grouped 1024 per subfolder, e.g. object 5000 is looked for in
                 ' subfolder 4.
-                sRelPath = sSGPath & "\" & Int(objID / 1024)
+                sSrcFolder = sImagePath & "\" & Int(objID / 1024)
 
                 ' This default name is also what the Images record gets when no matching bin file
                 ' is found.
                 sTiffName = sDocNum & "-" & iPageNum.ToString.PadLeft(4, "0") & ".tif"
 
-                If Directory.Exists(sRelPath) Then
-                    diBinFolder = New DirectoryInfo(sRelPath)
+                If Directory.Exists(sSrcFolder) Then
+                    diBinFolder = New DirectoryInfo(sSrcFolder)
                     For Each fiBin In diBinFolder.GetFiles("*.bin", SearchOption.TopDirectoryOnly)
                         sTiffName = fiBin.Name
                         ' Val reads the leading digits of the file name, so "5000.bin" matches
@@ -276,7 +276,7 @@ Partial Public Class frmMain
                             'rename the bin files to our doc-pagenum.tif 
                             sTiffName = sDocNum & "-" & iPageNum.ToString.PadLeft(4, "0") & ".tif"
 
-                            sDischargePath = sResourcePath & sDestAnnFolder
+                            sDischargePath = sResourcePath & sRelPath
 
                             If Not Directory.Exists(sDischargePath) Then
                                 Directory.CreateDirectory(sDischargePath)
@@ -354,7 +354,7 @@ Partial Public Class frmMain
                 If iImageID = 0 Then
                     'create image record
                     sqlstring = "INSERT INTO Images ([DocID], [RelativePath], [FileName], [PageNumber]) VALUES (" & iDocID & ", '" &
-                      SqlSafe(sDestAnnFolder) & "', '" & SqlSafe(sTiffName) & "', " & iPageNum & ")"
+                      SqlSafe(sRelPath) & "', '" & SqlSafe(sTiffName) & "', " & iPageNum & ")"
 
                     cmdWork.CommandText = sqlstring
                     cmdWork.ExecuteNonQuery()
@@ -369,9 +369,9 @@ Partial Public Class frmMain
         End While
         readAERoot.Close()
 
-        cmdCache.Dispose()
+        cmdDocs.Dispose()
         cmdFind.Dispose()
-        cmdLAFBin.Dispose()
+        cmdPages.Dispose()
         cmdWork.Dispose()
     End Sub
 End Class
