@@ -38,13 +38,13 @@ Partial Public Class frmMain
         Dim objectfile As String = ""
         Dim bCopyFailed As Boolean
         Dim objID As Integer
-        Dim alf, atf As Integer                 ' source path ids for images
+        Dim iImagePathID, iAnnPathID As Integer                 ' source path ids for images and annotations
         Dim dlfile As Integer
 
         dlfile = 0
         ' Val gives 0 for empty or non-numeric text.
-        alf = Val(txtSrcImages.Text & "")
-        atf = Val(txtAnnPath.Text & "")
+        iImagePathID = Val(txtSrcImages.Text & "")
+        iAnnPathID = Val(txtAnnPath.Text & "")
 
         objCommand.Connection = conSrc
         myCommand.Connection = conDest
@@ -69,7 +69,7 @@ Partial Public Class frmMain
         If txtSrcImages.Text = "" Then
             mytable = "SELECT path FROM xtender.ae_paths WHERE pathid = 2"
         Else
-            mytable = "SELECT path FROM xtender.ae_paths WHERE pathid = " & alf
+            mytable = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iImagePathID
         End If
         objCommand.CommandText = mytable
         AbstractDirectory = objCommand.ExecuteScalar & "\0"
@@ -78,7 +78,7 @@ Partial Public Class frmMain
         If txtAnnPath.Text = "" Then
             mytable = "SELECT path FROM xtender.ae_paths WHERE pathid = 2"
         Else
-            mytable = "SELECT path FROM xtender.ae_paths WHERE pathid = " & atf
+            mytable = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iAnnPathID
         End If
         objCommand.CommandText = mytable
         dlDir = objCommand.ExecuteScalar & "\0"
@@ -249,7 +249,7 @@ Partial Public Class frmMain
                             ' the loop.
                             mytable = "SELECT path FROM xtender.ae_paths WHERE pathid = 6"          ' txtSrcImages defaults to 0 if empty
                         Else
-                            mytable = "SELECT path FROM xtender.ae_paths WHERE pathid = " & alf
+                            mytable = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iImagePathID
                         End If
                         objCommandDest.CommandText = mytable
                         AbstractDirectory = objCommandDest.ExecuteScalar & "\0"
