@@ -124,19 +124,19 @@ Partial Public Class frmMain
 
 
             '   remember to set lastnum to "" during same doc conversions
-            If Not String.Concat(book2bbook, "") = "" Then
+            If Not book2bbook = "" Then
                 nar = ""
                 bbook = ""
                 If book2bbook.Contains("-") Then
                     ' Splits field2 from the right. "12-345-6" gives book "6-12" and page "345".
                     ' "12-345" gives book "345-12" and an empty page. With no dash, "12" becomes
                     ' book "-12".
-                    nar = String.Concat(book2bbook.Substring(book2bbook.LastIndexOf("-"), book2bbook.Length - book2bbook.LastIndexOf("-")), "")
-                    book2bbook = String.Concat(book2bbook.Substring(0, book2bbook.Length - nar.Length), "")
+                    nar = book2bbook.Substring(book2bbook.LastIndexOf("-"), book2bbook.Length - book2bbook.LastIndexOf("-"))
+                    book2bbook = book2bbook.Substring(0, book2bbook.Length - nar.Length)
                 End If
                 If book2bbook.Contains("-") Then
-                    bbook = String.Concat(book2bbook.Substring(book2bbook.LastIndexOf("-"), book2bbook.Length - book2bbook.LastIndexOf("-")), "")
-                    book2bbook = String.Concat(book2bbook.Substring(0, book2bbook.Length - bbook.Length), "")
+                    bbook = book2bbook.Substring(book2bbook.LastIndexOf("-"), book2bbook.Length - book2bbook.LastIndexOf("-"))
+                    book2bbook = book2bbook.Substring(0, book2bbook.Length - bbook.Length)
                 End If
 
                 book2bbook = nar.Replace("-", "") & "-" & book2bbook
@@ -147,7 +147,7 @@ Partial Public Class frmMain
             End If
 
             '   find currentowner/instrument id --------------------------------------
-            currentowner = String.Concat(cboDepartments.Text, "")
+            currentowner = cboDepartments.Text
 
             '   convert dn2bdocnum instname doc if needed ----------------------------
             If Not docnum = lastnum Then
@@ -215,7 +215,7 @@ Partial Public Class frmMain
 
             If destcurdn = 0 Then
                 '   Abstractor
-                If Not String.Concat(name1, "") = "" Then       ' same doc abstractor
+                If Not name1 = "" Then       ' same doc abstractor
                     ' Runs for every source row of a newly created doc, so each row adds its own
                     ' assessor number.
                     mytable = "INSERT INTO AssessorNumbers ([DocID], [AssessorNumber], [FromReceipt]) VALUES (" & dbID & ", '" & SqlSafe(name1) & "', " & 0 & ")"

@@ -269,7 +269,7 @@ Partial Public Class frmMain
             sAnnPath = cmdPaths.ExecuteScalar & "\0"
 
             'Relative document folder
-            dIDate = DateValue(sInputDate) & ""
+            dIDate = DateValue(sInputDate)
             ' Image folders are built as department, then year, abbreviated month and day. For
             ' example, dept "Land" and 3/5/2010 give "Land\2010\Mar\05". The month abbreviation
             ' follows the current culture.

@@ -243,7 +243,7 @@ Partial Public Class frmMain
             sAnnPath = cmdFind.ExecuteScalar & "\0"
 
 
-            dRecordDate = DateValue(sRecordStartDate) & ""
+            dRecordDate = DateValue(sRecordStartDate)
 
             ' All images go under the department name and then the record date, e.g. 3/5/1944
             ' gives "1944\Mar\05". The month name follows the current culture.

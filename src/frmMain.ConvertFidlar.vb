@@ -256,7 +256,7 @@ Partial Public Class frmMain
             '----------------------------------------------------------------------------
             '   Date path
             '----------------------------------------------------------------------------
-            dtRecord = CDate(DateValue(sRecDate) & "")
+            dtRecord = DateValue(sRecDate)
             ' In the format string "\\" gives a literal backslash, so 3/5/2001 becomes
             ' "2001\Mar\05" under the department folder; the month text follows the current
             ' culture.

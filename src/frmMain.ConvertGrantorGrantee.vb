@@ -206,7 +206,7 @@ Partial Public Class frmMain
             cmdSrcSDIR.CommandText = sSQL
             annDir = cmdSrcSDIR.ExecuteScalar() & "\0"
 
-            recordDate = DateValue(tempDate) & ""
+            recordDate = DateValue(tempDate)
 
             Dim destSubDir As String
             ' The "\\" separators give year\month-abbreviation\day subfolders under the department

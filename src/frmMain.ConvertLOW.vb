@@ -236,7 +236,7 @@ Partial Public Class frmMain
 
             sAnnRoot = cmdGetPath.ExecuteScalar() & "\0"
 
-            dRecordDate = DateValue(strRecordDate) & ""
+            dRecordDate = DateValue(strRecordDate)
 
             ' The backslashes are escaped in the format, so a record date of 5 March 2001 gives
             ' "Dept\2001\Mar\05", with the month abbreviation following the current culture.

@@ -103,13 +103,13 @@ Partial Public Class frmMain
 
             strDocNum = strDocNumFormat & String.Empty
             ' Appending "" turns a null field1 or field2 into empty text.
-            strDocNum = strDocNum.Replace("[field1]", Trim(CStr(drTotal("field1") & "")))
-            strDocNum = strDocNum.Replace("[field2]", Trim(CStr(drTotal("field2") & "")))
+            strDocNum = strDocNum.Replace("[field1]", Trim(drTotal("field1") & ""))
+            strDocNum = strDocNum.Replace("[field2]", Trim(drTotal("field2") & ""))
 
             strFName = ""
 
-            strqField1 = CStr(drTotal("field1") & "")
-            strqField2 = CStr(drTotal("field2") & "")
+            strqField1 = drTotal("field1") & ""
+            strqField2 = drTotal("field2") & ""
 
             ' 0 is used as the department when none is chosen.
             If cboDepartments.Text <> "" Then
@@ -206,7 +206,7 @@ Partial Public Class frmMain
 
             ' strDate always holds a parseable date, either from the text box or the fixed
             ' default.
-            dDate = CDate(DateValue(strDate) & "")
+            dDate = DateValue(strDate)
 
             ' The doubled backslashes put literal separators between year, month abbreviation and
             ' two-digit day.

@@ -275,7 +275,7 @@ Partial Public Class frmMain
             cmdSrcPath.CommandText = sCmd
             sAnnPath = cmdSrcPath.ExecuteScalar & "\0"
 
-            dtRecord = DateValue(sDate) & ""
+            dtRecord = DateValue(sDate)
             ' The escaped backslashes in the format are literal, giving year, month-abbreviation
             ' and day folders under the department name.
             sRelPath = sDepartment & "\" & Format(dtRecord, "yyyy\\MMM\\dd")

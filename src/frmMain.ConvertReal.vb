@@ -191,7 +191,7 @@ Partial Public Class frmMain
             Cmd2.CommandText = sSqlraw
             sAnnotationPath = Cmd2.ExecuteScalar & "\0"
 
-            dtRecDate = CDate(DateValue(sIndexDate) & "")
+            dtRecDate = DateValue(sIndexDate)
             ' The target folder is the department name, then year, month abbreviation and
             ' two-digit day subfolders. In the format string "\\" is an escaped literal backslash.
             sRelativeImagePath = sDep & "\" & Format(dtRecDate, "yyyy\\MMM\\dd")

@@ -188,7 +188,7 @@ Partial Public Class frmMain
             kcmd3.CommandText = sSQL
             sAnnotationsSourcePath = kcmd3.ExecuteScalar & "\" & "0"
 
-            dDate = CDate(DateValue(sRecordDate) & "")
+            dDate = DateValue(sRecordDate)
             sDestImagesPath = sDeptName & "\" & Format(dDate, "yyyy\\MMM\\dd")
 
             Do While kimages.Read

@@ -198,7 +198,7 @@ Partial Public Class frmMain
             sAnnPath = srcPathCmd.ExecuteScalar & "\0"
 
             'WE HAVE TO HAVE A DATE #############################
-            dDTDate = DateValue(sDTDate) & ""
+            dDTDate = DateValue(sDTDate)
             ' e.g. department "Recorder" and 3/5/1908 give "Recorder\1908\Mar\05". The month
             ' abbreviation follows the current culture.
             Dim relSLPath As String = sDeptName & "\" & Format(dDTDate, "yyyy\\MMM\\dd")

@@ -230,7 +230,7 @@ Partial Public Class frmMain
 
             ' The record date is parsed again from its short-date text, so this depends on the
             ' current culture reading back what ToShortDateString wrote.
-            dttmp = CDate(DateValue(sRecordDate) & "")
+            dttmp = DateValue(sRecordDate)
             ' Gives the relative folder as department\year\month\day. In an English culture, a
             ' record date of 3/15/1995 gives "Dept\1995\Mar\15". The backslashes in the format
             ' string produce literal separators.

@@ -219,7 +219,7 @@ Partial Public Class frmMain
             sSql = "SELECT path FROM xtender.ae_paths WHERE pathid = " & iAnnPathID
             cmdPaths.CommandText = sSql
             sAnnPath = cmdPaths.ExecuteScalar & "\0"
-            dInstrDate = DateValue(sInstrDate) & ""
+            dInstrDate = DateValue(sInstrDate)
             ' Builds the dated folder, for example "Recorder\2009\Mar\05". The month abbreviation
             ' follows the current culture.
             relative_path = sDeptName & "\" & Format(dInstrDate, "yyyy\\MMM\\dd")

@@ -65,7 +65,7 @@ Partial Public Class frmMain
                     sSec = sSec.Substring(0, 2)
                     WriteLogEntry(sSubNum & "> Truncating Sec.")
                 Else
-                    sSec = (sSec.PadLeft(2, "0")) & ""
+                    sSec = sSec.PadLeft(2, "0")
                 End If
             Else
                 sSec = ""
@@ -78,7 +78,7 @@ Partial Public Class frmMain
                     sLot = sLot.Substring(0, 5)
                     WriteLogEntry(sSubNum & "> Truncating lot.")
                 Else
-                    sLot = (sLot.PadLeft(5, "0")) & ""
+                    sLot = sLot.PadLeft(5, "0")
                 End If
             Else
                 sLot = ""
@@ -91,7 +91,7 @@ Partial Public Class frmMain
                     sBlock = sBlock.Substring(0, 3)
                     WriteLogEntry(sSubNum & "> Truncating block.")
                 Else
-                    sBlock = (sBlock.PadLeft(3, "0")) & ""
+                    sBlock = sBlock.PadLeft(3, "0")
                 End If
             Else
                 sBlock = ""
